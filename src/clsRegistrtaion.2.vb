@@ -248,11 +248,11 @@ Partial Public Class clsRegistrtaion
                 Next
                 For Each dr As DataRow In dbReg.DataTable.Rows
                     If pbType = False Then
-                        ' Writing ToString back replaces DBNull with an empty string before the
-                        ' names are used to build labels.
-                        dr.Item("pat_chi_name") = dr.Item("pat_chi_name").ToString()
-                        dr.Item("pat_eng_name") = dr.Item("pat_eng_name").ToString()
-                        dr.Item("pat_hkid") = dr.Item("pat_hkid").ToString()
+                        ' The reload brings the names back encrypted; they are decrypted as in
+                        ' dvReg before they are used to build labels.
+                        dr.Item("pat_chi_name") = clsOthers.AES_Decrypt(dr.Item("pat_chi_name").ToString(), Me.sDecryptCode)
+                        dr.Item("pat_eng_name") = clsOthers.AES_Decrypt(dr.Item("pat_eng_name").ToString(), Me.sDecryptCode)
+                        dr.Item("pat_hkid") = clsOthers.AES_Decrypt(dr.Item("pat_hkid").ToString(), Me.sDecryptCode)
                     End If
                     drC = dtReg.Select("reg_id = '" & dr.Item("reg_id") & "'")
                     ' Every current registration is passed, not only the ones absent from dtReg.

@@ -257,11 +257,11 @@ Partial Public Class clsRegistrtaion
 
                 For Each drReg As DataRow In dbReg.DataTable.Rows
                     If pbType = False Then
-                        ' Converting to String turns DBNull into "", so the later Trim comparisons
-                        ' and name fallbacks see an empty string.
-                        drReg.Item("pat_chi_name") = drReg.Item("pat_chi_name").ToString
-                        drReg.Item("pat_eng_name") = drReg.Item("pat_eng_name").ToString
-                        drReg.Item("pat_hkid") = drReg.Item("pat_hkid").ToString
+                        ' The reload brings the names back encrypted; they are decrypted as in
+                        ' dvReg, DBNull turning into "" for the later Trim comparisons.
+                        drReg.Item("pat_chi_name") = clsOthers.AES_Decrypt(drReg.Item("pat_chi_name").ToString, Me.sDecryptCode)
+                        drReg.Item("pat_eng_name") = clsOthers.AES_Decrypt(drReg.Item("pat_eng_name").ToString, Me.sDecryptCode)
+                        drReg.Item("pat_hkid") = clsOthers.AES_Decrypt(drReg.Item("pat_hkid").ToString, Me.sDecryptCode)
                     End If
                     dr = dtReg.Select("reg_id = '" & drReg.Item("reg_id") & "'")
                     If dr.Length = 0 Then
