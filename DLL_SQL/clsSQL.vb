@@ -29,7 +29,7 @@ Public Class clsSQL
     End Function
 
     Public Function fetchVisitedCount(ByVal psPatID As String) As MySqlCommand
-        Return command("SELECT COUNT(*) AS visited_count FROM registration WHERE pat_id = @pat AND reg_status = 1 AND regStatus_id <> 10",
+        Return command("SELECT COUNT(*) AS visited_count FROM registration WHERE pat_id = @pat AND reg_status = 1 AND regStatus_id <> 10 AND reg_start_time <= NOW()",
                        "@pat", psPatID)
     End Function
 

@@ -26,14 +26,19 @@ Partial Public Class clsRegistrtaion
                 ' from index 2 onward.
                 For j = 2 To dtRoom_CMP.Columns.Count - 1
                     If (.Item("staff_id").ToString.Trim() = dvStaff(j - 2).Item("staff_id").ToString.Trim()) Then
-                        Select Case msLang
-                            Case "tc"
-                                strStaff = IIf(String.IsNullOrEmpty(dvStaff(j - 2).Item("staff_name_sc").ToString()), dvStaff(j - 2).Item("staff_name_en").ToString(), dvStaff(j - 2).Item("staff_name_sc").ToString())
-                            Case "sc"
-                                strStaff = IIf(String.IsNullOrEmpty(dvStaff(j - 2).Item("staff_name_tc").ToString()), dvStaff(j - 2).Item("staff_name_en").ToString(), dvStaff(j - 2).Item("staff_name_tc").ToString())
-                            Case "en"
-                                strStaff = IIf(String.IsNullOrEmpty(dvStaff(j - 2).Item("staff_name_tc").ToString()), dvStaff(j - 2).Item("staff_name_sc").ToString(), dvStaff(j - 2).Item("staff_name_tc").ToString())
-                        End Select
+                        ' The header is the name in the language, the other names only standing in
+                        ' for an empty one, as generatePrintTimeTable builds it.
+                        strStaff = dvStaff(j - 2).Item("staff_name_" & msLang).ToString()
+                        If String.IsNullOrEmpty(strStaff) Then
+                            Select Case msLang
+                                Case "tc"
+                                    strStaff = IIf(String.IsNullOrEmpty(dvStaff(j - 2).Item("staff_name_sc").ToString()), dvStaff(j - 2).Item("staff_name_en").ToString(), dvStaff(j - 2).Item("staff_name_sc").ToString())
+                                Case "sc"
+                                    strStaff = IIf(String.IsNullOrEmpty(dvStaff(j - 2).Item("staff_name_tc").ToString()), dvStaff(j - 2).Item("staff_name_en").ToString(), dvStaff(j - 2).Item("staff_name_tc").ToString())
+                                Case "en"
+                                    strStaff = IIf(String.IsNullOrEmpty(dvStaff(j - 2).Item("staff_name_tc").ToString()), dvStaff(j - 2).Item("staff_name_sc").ToString(), dvStaff(j - 2).Item("staff_name_tc").ToString())
+                            End Select
+                        End If
                     End If
                     ' The staff column is found by its header text, so the header must equal the
                     ' display name built above.
