@@ -21,7 +21,8 @@ mariadb -uroot < src/tcma.sql
 mariadb -uroot -e "CREATE USER IF NOT EXISTS 'tcma'@'localhost' IDENTIFIED BY 'tcma'; GRANT ALL ON tcma.* TO 'tcma'@'localhost';"
 
 dotnet build DLL_Registration.slnx -nologo -v q
-runner=$(ls ~/.nuget/packages/nunit.consolerunner/3.16.3/tools/nunit3-console.exe)
+packages=$(dotnet nuget locals global-packages --list | sed 's/^global-packages: //')
+runner="$packages/nunit.consolerunner/3.16.3/tools/nunit3-console.exe"
 set +e
 mono "$runner" tests/bin/Debug/net48/Tests.dll --noresult | tee tests/bin/run.log
 rc=${PIPESTATUS[0]}
