@@ -5,9 +5,9 @@ set -eu
 cd "$(dirname "$0")"
 
 missing=""
-command -v mono >/dev/null || missing="$missing mono-devel"
-command -v Xvfb >/dev/null || missing="$missing xvfb"
-command -v mariadbd >/dev/null || missing="$missing mariadb-server"
+for package in mono-devel xvfb mariadb-server; do
+  dpkg -s "$package" >/dev/null 2>&1 || missing="$missing $package"
+done
 if [ -n "$missing" ]; then
   apt-get update -qq
   DEBIAN_FRONTEND=noninteractive apt-get install -y -qq $missing >/dev/null

@@ -96,25 +96,23 @@ Public MustInherit Class RegistrationTest
     End Function
 
     Protected Shared Function exec(ByVal psSQL As String, ByVal ParamArray pValues() As Object) As Integer
-        Using conn As New MySqlConnection(ConfigurationManager.ConnectionStrings("tcma").ConnectionString)
-            conn.Open()
-            Return command(psSQL, conn, pValues).ExecuteNonQuery()
-        End Using
+        Return run(psSQL, pValues, Function(cmd) cmd.ExecuteNonQuery())
     End Function
 
     Protected Shared Function scalar(ByVal psSQL As String, ByVal ParamArray pValues() As Object) As Object
-        Using conn As New MySqlConnection(ConfigurationManager.ConnectionStrings("tcma").ConnectionString)
-            conn.Open()
-            Return command(psSQL, conn, pValues).ExecuteScalar()
-        End Using
+        Return run(psSQL, pValues, Function(cmd) cmd.ExecuteScalar())
     End Function
 
-    Private Shared Function command(ByVal psSQL As String, ByVal pConn As MySqlConnection, ByVal pValues() As Object) As MySqlCommand
-        Dim cmd As New MySqlCommand(psSQL, pConn)
-        For i As Integer = 0 To pValues.Length - 1
-            cmd.Parameters.AddWithValue("@p" & i, pValues(i))
-        Next
-        Return cmd
+    ''' <summary>Runs psSQL on its own connection, pValues as the parameters @p0, @p1...</summary>
+    Private Shared Function run(Of T)(ByVal psSQL As String, ByVal pValues() As Object, ByVal pRun As Func(Of MySqlCommand, T)) As T
+        Using conn As New MySqlConnection(ConfigurationManager.ConnectionStrings("tcma").ConnectionString)
+            conn.Open()
+            Dim cmd As New MySqlCommand(psSQL, conn)
+            For i As Integer = 0 To pValues.Length - 1
+                cmd.Parameters.AddWithValue("@p" & i, pValues(i))
+            Next
+            Return pRun(cmd)
+        End Using
     End Function
 
     Protected Shared Sub addPatient(ByVal psID As String, ByVal psChi As String, ByVal psEng As String, ByVal psHKID As String, ByVal piPayGrp As Object)
