@@ -44,11 +44,11 @@ Public Class clsDB
         End Get
     End Property
 
-    ''' <summary>The default view of DataTable, so a RowFilter set on it stays for the next reader.</summary>
+    ''' <summary>A new view of DataTable on each call, so a RowFilter stays with the view it was set on.</summary>
     Public ReadOnly Property DataView() As DataView
         Get
             If DataTable Is Nothing Then Return Nothing
-            Return DataTable.DefaultView
+            Return New DataView(DataTable)
         End Get
     End Property
 
@@ -65,7 +65,7 @@ Public Class clsDB
         End Try
     End Sub
 
-    ''' <summary>Runs the same query again and refreshes DataTable in place, keeping its view.</summary>
+    ''' <summary>Runs the same query again and refreshes DataTable in place, so the views of it see the new rows.</summary>
     Public Sub updateDataSet()
         DataTable.Clear()
         fill(moCommand, DataTable)

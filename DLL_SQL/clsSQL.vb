@@ -33,9 +33,10 @@ Public Class clsSQL
                        "@pat", psPatID)
     End Function
 
+    ''' <summary>The patient's row, its pay group names NULL (read as "") where it has none.</summary>
     Public Function fetchPayGrp(ByVal psPatID As String) As MySqlCommand
         Return command("SELECT g.payGrp_item_name_tc, g.payGrp_item_name_sc, g.payGrp_item_name_en FROM patient p " &
-                       "JOIN pay_group g ON g.payGrp_id = p.pat_payGrp_id WHERE p.pat_id = @pat", "@pat", psPatID)
+                       "LEFT JOIN pay_group g ON g.payGrp_id = p.pat_payGrp_id WHERE p.pat_id = @pat", "@pat", psPatID)
     End Function
 
     ''' <summary>

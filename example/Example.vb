@@ -3,7 +3,8 @@ Imports DLL_Registration
 ''' <summary>
 ''' The registration form's part, and no more: the grids, the practitioner colour panel and the
 ''' seven status colour labels handed to clsRegistrtaion, today's day at location 1 loaded and
-''' drawn in room mode. A click on a practitioner's colour label runs changeColor.
+''' drawn in room mode, on the names as stored. A click on a practitioner's colour label runs
+''' changeColor.
 ''' </summary>
 Module Example
     Sub Main()
@@ -28,7 +29,6 @@ Module Example
         reg.GetMedColor = lblStatus(4)
         reg.FinishColor = lblStatus(5)
         reg.CancelColor = lblStatus(6)
-        reg.DecryptCode = "example-key"
         frm.Show()
 
         If reg.checkTimeTable() AndAlso reg.UseTimeTable Then
@@ -36,7 +36,7 @@ Module Example
             reg.refreshLabelColor()
             If reg.generateTimeTable(True) Then
                 reg.refreshCMPSchedule(Today, "1")
-                reg.refreshTimeTable()
+                reg.refreshTimeTable(True)
                 reg.refreshRoomTable()
                 reg.setCMPLabel(0)
             End If

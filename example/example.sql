@@ -1,6 +1,6 @@
 -- Example data for example/Example.vb: location 1 open every day 09:00-13:00 and 14:00-18:00 in
 -- 30-minute slots, three practitioners (Dr Lee resting 16:00-18:00), two rooms, four patients whose
--- names are encrypted with the DecryptCode "example-key", and registrations for today.
+-- names are stored as room mode reads them (plain text), and registrations for today.
 USE tcma;
 DELETE FROM registration; DELETE FROM patient; DELETE FROM pay_group; DELETE FROM cmp_schedule;
 DELETE FROM schedule; DELETE FROM staff; DELETE FROM room; DELETE FROM location; DELETE FROM general_setting;
@@ -21,11 +21,8 @@ INSERT INTO cmp_schedule (staff_id, cmpSchedule_location_id, cmpSchedule_all, cm
   ('S2', 1, '1', '16:00-18:00', '16:00-18:00', '16:00-18:00', '16:00-18:00', '16:00-18:00', '16:00-18:00', '16:00-18:00'),
   ('S3', 1, '1', '', '', '', '', '', '', '');
 INSERT INTO pay_group VALUES (1, '普通', '普通', 'General');
-INSERT INTO patient VALUES
-  ('P1', 'KYmne6Nk/sFpm8U8eUHaM85g0Y3rMRJWiR7cH670pic=', 'LyPeQDvR0x9+c7xou4hDIjZCaNlt6YtqgzLYiEiK6IQ=', '53veLiRK2jqHxY04ydNKTPuq1WhdDj9LND8f05+GSWs=', 1),
-  ('P2', 'O3oWmm4zrnrvIFjMbTz086Wx8WNAj0lk2sJHsxsvFOc=', 'ajVDDbv8M3Q5ZZETUG7IJwmU30rtWcHmr1PpxQZYiOo=', 'FhJThmfqAvK15cAoQRvlebyIKfRvBnnBchSvPvf2c4A=', 1),
-  ('P3', 'gfFXWQv4MTvYIz3SxE6KnchDElt+Zt1EhFqBsbd3SMg=', '', 'VIDdCf6pVhl11h9pit4JmtdbXyMBW2OtHJhoMd4WpHg=', 1),
-  ('P4', 'rV5ZzcjtCYfPWHojcxoxJG8O0msea5Ah3zeoF7wghjQ=', 'A+Di3NLPsWwk4YNoZFGETyeYXDEgYTXJEddDRuXQPhQ=', 'm/F9+5G+mwX7UktHoau4fxaLIdx6nPbfSlBGT/2X5ok=', 1);
+INSERT INTO patient VALUES ('P1', '陳小明', 'Chan Siu Ming', 'A1234567', 1), ('P2', '李小華', 'Lee Siu Wah', 'B7654321', 1),
+  ('P3', '黃大仙', '', 'C1111111', 1), ('P4', '張美玲', 'Cheung Mei Ling', 'D2222222', 1);
 INSERT INTO registration (reg_id, pat_id, staff_id, reg_cmp_name_tc, reg_cmp_name_sc, reg_cmp_name_en, reg_cmp_code,
   reg_start_time, reg_end_time, regStatus_id, reg_location_id, room_id) VALUES
   ('EX1', 'P1', 'S1', '陳醫師', '陈医师', 'Dr Chan', 'C001', CURDATE() + INTERVAL 540 MINUTE, CURDATE() + INTERVAL 600 MINUTE, 1, '1', 'R1'),

@@ -346,7 +346,7 @@ Partial Public Class clsRegistrtaion
 
         Select Case msLang
             Case "tc"
-                ' Rows(0) requires at least one pay group row; with none an exception reaches the
+                ' Rows(0) requires the patient's row; for an unknown patient an exception reaches the
                 ' caller. Any language other than sc or en reads the tc name.
                 sPayGrp = (New DLL_Connection.clsDB(clsSQL.fetchPayGrp(psPatID))).DataTable.Rows(0)("payGrp_item_name_tc").ToString
             Case "sc"

@@ -70,7 +70,9 @@ CREATE TABLE IF NOT EXISTS pay_group (
   payGrp_item_name_en VARCHAR(100) NOT NULL DEFAULT ''
 );
 
--- Names and HKID are stored encrypted as DLL_Others.clsOther.AES_Decrypt describes.
+-- Names and HKID: the calls with the False flag (dvReg, refreshTimeTable, refreshPrintTimeTable,
+-- DecryptPatientInfo) decrypt them with DecryptCode, stored as DLL_Others.clsOther.AES_Decrypt
+-- describes; room mode (the True flag, refreshRoomTable and the print tables by room) uses them as stored.
 CREATE TABLE IF NOT EXISTS patient (
   pat_id VARCHAR(20) PRIMARY KEY,
   pat_chi_name VARCHAR(255) NOT NULL DEFAULT '',

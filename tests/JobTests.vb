@@ -48,6 +48,7 @@ Imports DLL_Registration
 
     <Test> Public Sub J05_fetchPayGrp()
         Assert.That(reg.fetchPayGrp("P1"), [Is].EqualTo("Elderly"))
+        Assert.That(reg.fetchPayGrp("P2"), [Is].Empty)
     End Sub
 
     <Test> Public Sub J06_bTimeTableHasChange_after_a_practitioner_is_added()
@@ -93,6 +94,7 @@ Imports DLL_Registration
         load(True)
         reg.refreshRoomTable()
         Assert.That(slotsOf(grdRoom, "REG-A"), [Is].EqualTo("09:00,09:30"))
+        Assert.That(cell(grdRoom, "R1", "09:00").Value, [Is].EqualTo("Chan Siu Ming"))
         Assert.That(cell(grdRoom, "R1", "09:00").Style.BackColor.ToArgb, [Is].EqualTo(ColorTranslator.FromHtml("#ADD8E6").ToArgb))
         Assert.That(slotsOf(grdRoom, "REG-B"), [Is].EqualTo("09:30"))
         Assert.That(cell(grdRoom, "R2", "09:30").Style.BackColor.ToArgb, [Is].EqualTo(ColorTranslator.FromHtml("#F08080").ToArgb))
@@ -196,6 +198,7 @@ Imports DLL_Registration
                     [Is].EqualTo("FFFF80;80FFFF;FFC080;C0C0FF;80FF80;C0C0C0;FF8080"))
         Assert.That(slotsOf(grdRoom, "REG-A"), [Is].EqualTo("09:00,09:30"))
         Assert.That(cell(grdRoom, "R1", "09:00").Style.BackColor, [Is].EqualTo(lbl.BackColor))
+        Assert.That({cell(grdTimeTable, "S1", "09:00").Value, cell(grdRoom, "R1", "09:00").Value}, [Is].EqualTo({"Chan Siu Ming", "Chan Siu Ming"}))
     End Sub
 
     <Test> Public Sub J18_DecryptPatientInfo()
@@ -214,22 +217,25 @@ Imports DLL_Registration
         Assert.That(reg.getRmTblDisplaySetting(), [Is].EqualTo(0))
     End Sub
 
-    <Test> Public Sub J20_print_tables()
-        reg.fetchData(D, "1", True)
+    <Test> Public Sub J20_print_tables_after_the_screen_is_drawn()
+        load(True)
+        reg.refreshCMPSchedule(D, "1")
+        reg.refreshTimeTable(True)
+        reg.refreshRoomTable()
         Dim dt As DataTable = reg.generatePrintTimeTable(0, D)
         ' Dr Wong rests the whole day and gets no column.
         Assert.That(dt.Columns.Cast(Of DataColumn).Select(Function(c) c.ColumnName), [Is].EqualTo({"sche_id", "sche_time_slot", "Dr Chan", "Dr Lee"}))
-        reg.refreshPrintTimeTable()
+        reg.refreshPrintTimeTable(True)
         Assert.That(dt.Select("sche_time_slot = '09:30'")(0)("Dr Chan"), [Is].EqualTo("Chan Siu Ming"))
         Assert.That(dt.Select("sche_time_slot = '09:30'")(0)("Dr Lee"), [Is].EqualTo("Lee Siu Wah"))
 
         dt = reg.generatePrintTimeTable(1, D)
         reg.refreshPrintRoomTable("1")
-        Assert.That(dt.Select("sche_time_slot = '09:00'")(0)("Room 1"), [Does].StartWith("Dr Chan("))
+        Assert.That(dt.Select("sche_time_slot = '09:00'")(0)("Room 1"), [Is].EqualTo("Dr Chan(Chan Siu Ming)"))
 
         dt = reg.generatePrintTimeTable(2, D)
         reg.refreshPrintRoom_CMPTable("1")
-        Assert.That(dt.Select("sche_time_slot = '09:30'")(0)("Dr Lee"), [Does].StartWith("Room 2("))
+        Assert.That(dt.Select("sche_time_slot = '09:30'")(0)("Dr Lee"), [Is].EqualTo("Room 2(Lee Siu Wah)"))
     End Sub
 
     <Test> Public Sub J21_fetchIncomingReg()

@@ -24,9 +24,7 @@ Public MustInherit Class RegistrationTest
     <SetUp> Public Sub SetUpHost()
         Shown.Clear()
         exec(File.ReadAllText(Path.Combine(TestContext.CurrentContext.TestDirectory, "seed.sql")))
-        addPatient("P1", "陳小明", "Chan Siu Ming", "A1234567", 1)
-        addPatient("P2", "李小華", "Lee Siu Wah", "B7654321", Nothing)
-        addPatient("P3", "黃大仙", "", "C1111111", Nothing)
+        storePatients(False)
 
         frm = New Form With {.Width = 1200, .Height = 900}
         grdTimeTable = New DataGridView With {.AllowUserToAddRows = False, .Dock = DockStyle.Left, .Width = 700}
@@ -72,8 +70,12 @@ Public MustInherit Class RegistrationTest
         Next
     End Sub
 
-    ''' <summary>Loads the seed day at location 1 and builds the grids, in room mode with pbRoom.</summary>
+    ''' <summary>
+    ''' Loads the seed day at location 1 and builds the grids, in room mode with pbRoom, which reads
+    ''' the names as stored: the patients are then stored in plain text.
+    ''' </summary>
     Protected Sub load(Optional ByVal pbRoom As Boolean = False)
+        If pbRoom Then storePatients(True)
         reg.fetchData(D, "1", pbRoom)
         reg.refreshLabelColor()
         Assert.That(reg.generateTimeTable(pbRoom), [Is].True)
@@ -115,8 +117,13 @@ Public MustInherit Class RegistrationTest
         End Using
     End Function
 
-    Protected Shared Sub addPatient(ByVal psID As String, ByVal psChi As String, ByVal psEng As String, ByVal psHKID As String, ByVal piPayGrp As Object)
-        exec("INSERT INTO patient VALUES (@p0, @p1, @p2, @p3, @p4)", psID, encrypt(psChi), encrypt(psEng), encrypt(psHKID), piPayGrp)
+    ''' <summary>Stores the patients P1 (pay group 1), P2 and P3, names and HKID encrypted with KEY or, with pbPlain, in plain text.</summary>
+    Protected Shared Sub storePatients(ByVal pbPlain As Boolean)
+        Dim stored As Func(Of String, String) = AddressOf encrypt
+        If pbPlain Then stored = Function(s) s
+        exec("DELETE FROM patient")
+        exec("INSERT INTO patient VALUES ('P1', @p0, @p1, @p2, 1), ('P2', @p3, @p4, @p5, NULL), ('P3', @p6, @p7, @p8, NULL)",
+             {"陳小明", "Chan Siu Ming", "A1234567", "李小華", "Lee Siu Wah", "B7654321", "黃大仙", "", "C1111111"}.Select(stored).ToArray)
     End Sub
 
     ''' <summary>A value stored as DLL_Others.clsOther.AES_Decrypt reads it.</summary>

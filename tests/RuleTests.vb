@@ -84,6 +84,14 @@
         Assert.That(reg.ScheExist, [Is].False)
     End Sub
 
+    <Test> Public Sub refreshPrintTimeTable_decrypts_the_names_without_the_room_flag()
+        reg.fetchData(D, "1")
+        reg.dvCMPSche("1", D)
+        Dim dt As DataTable = reg.generatePrintTimeTable(0, D)
+        reg.refreshPrintTimeTable()
+        Assert.That(dt.Select("sche_time_slot = '09:00'")(0)("Dr Chan"), [Is].EqualTo("Chan Siu Ming"))
+    End Sub
+
     <Test> Public Sub countAge_statuses()
         Assert.That(reg.countAge(Today.AddYears(-30).AddDays(1)).Take(2), [Is].EqualTo({29, 0}))
         Assert.That(reg.countAge(#1/1/1850#).Take(2), [Is].EqualTo({0, 1}))
