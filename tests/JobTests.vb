@@ -78,8 +78,7 @@ Imports DLL_Registration
 
     <Test> Public Sub J08_refreshTimeTable_paints_the_registrations()
         load()
-        exec("INSERT INTO registration (reg_id, pat_id, staff_id, reg_start_time, reg_end_time, reg_location_id) VALUES (@p0, @p1, @p2, @p3, @p4, @p5)",
-             "REG-C", "P3", "S1", D.AddHours(9), D.AddHours(9.5), "1")
+        addRegistration("REG-C", D.AddHours(9), D.AddHours(9.5))
         reg.refreshTimeTable()
         Assert.That(slotsOf(grdTimeTable, "REG-A"), [Is].EqualTo("09:00,09:30"))
         Assert.That(cell(grdTimeTable, "S1", "09:00").Value, [Is].EqualTo("Chan Siu Ming"))

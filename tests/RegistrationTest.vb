@@ -117,6 +117,12 @@ Public MustInherit Class RegistrationTest
         End Using
     End Function
 
+    ''' <summary>A registration of P3 with S1 at location 1, booked outside the class.</summary>
+    Protected Shared Sub addRegistration(ByVal psRegID As String, ByVal pdtStart As Date, ByVal pdtEnd As Date)
+        exec("INSERT INTO registration (reg_id, pat_id, staff_id, reg_start_time, reg_end_time, reg_location_id) VALUES (@p0, @p1, @p2, @p3, @p4, @p5)",
+             psRegID, "P3", "S1", pdtStart, pdtEnd, "1")
+    End Sub
+
     ''' <summary>Stores the patients P1 (pay group 1), P2 and P3, names and HKID encrypted with KEY or, with pbPlain, in plain text.</summary>
     Protected Shared Sub storePatients(ByVal pbPlain As Boolean)
         Dim stored As Func(Of String, String) = AddressOf encrypt

@@ -25,8 +25,7 @@
 
     <Test> Public Sub bInsertReg_refuses_a_duplicate_booked_from_elsewhere()
         load()
-        exec("INSERT INTO registration (reg_id, pat_id, staff_id, reg_start_time, reg_end_time, reg_location_id) VALUES (@p0, @p1, @p2, @p3, @p4, @p5)",
-             "REG-X", "P3", "S1", D.AddHours(10), D.AddHours(10.5), "1")
+        addRegistration("REG-X", D.AddHours(10), D.AddHours(10.5))
         Assert.That(reg.bInsertReg("P3", "S1", "", at("10:00"), at("10:30"), "", "", "", "1"), [Is].False)
         Assert.That(scalar("SELECT COUNT(*) FROM registration WHERE pat_id = @p0", "P3"), [Is].EqualTo(1))
         Assert.That(Shown, Has.Some.EndsWith("Patient has already registered"))
@@ -46,8 +45,7 @@
 
     <Test> Public Sub refreshTimeTable_moves_a_changed_registration_and_clears_a_deleted_one()
         load()
-        exec("INSERT INTO registration (reg_id, pat_id, staff_id, reg_start_time, reg_end_time, reg_location_id) VALUES (@p0, @p1, @p2, @p3, @p4, @p5)",
-             "REG-C", "P3", "S1", D.AddHours(9), D.AddHours(9.5), "1")
+        addRegistration("REG-C", D.AddHours(9), D.AddHours(9.5))
         reg.refreshTimeTable()
         exec("UPDATE registration SET reg_start_time = @p0, reg_end_time = @p1 WHERE reg_id = @p2", D.AddHours(11), D.AddHours(11.5), "REG-A")
         exec("DELETE FROM registration WHERE reg_id = @p0", "REG-C")
