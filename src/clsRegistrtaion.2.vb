@@ -316,7 +316,11 @@ Partial Public Class clsRegistrtaion
                             intStartRow = intRow
                             Exit For
                         ElseIf CDate(Now.Date & " " & dtRoom.Rows(intRow).Item("sche_time_slot")).TimeOfDay > CDate(.Item("reg_start_time")).TimeOfDay Then
+                            ' The slot before, above the overflow rows under it.
                             intStartRow = intRow - 1
+                            Do While intStartRow > 0 AndAlso dtRoom.Rows(intStartRow).Item("sche_time_slot") = " "
+                                intStartRow -= 1
+                            Loop
                             Exit For
                         End If
                     End If
@@ -344,7 +348,8 @@ Partial Public Class clsRegistrtaion
                             If Not IsDBNull(dtRoom.Rows(intEndRow).Item(intStartCMPCol)) Then
                                 Dim iNewCol As Integer = intEndRow + 1
                                 Dim bNeedAddNewRow As Boolean = False
-                                If IsDBNull(dtRoom.Rows(iNewCol).Item(intStartCMPCol)) Then
+                                ' Only a free overflow row under the slot is taken; the last row has none.
+                                If iNewCol < dtRoom.Rows.Count AndAlso dtRoom.Rows(iNewCol).Item("sche_time_slot") = " " AndAlso IsDBNull(dtRoom.Rows(iNewCol).Item(intStartCMPCol)) Then
                                     intEndRow = iNewCol
                                     bNeedAddNewRow = True
                                 Else    'checking if next room column has space for place End Time To RoomTimeTable
@@ -354,16 +359,16 @@ Partial Public Class clsRegistrtaion
                                 'Checking existing RoomTimetable has space for place End Time To RoomTimeTable
                                 'if there is no room to place End time, create extra row
                                 If Not bNeedAddNewRow Then
-                                    For j As Integer = intEndRow + 1 To dtRoom.Rows.Count - 1
-                                        If dtRoom.Rows(intRow).Item("sche_time_slot") <> " " Then
+                                    For j As Integer = intEndRow + 1 To dtRoom.Rows.Count
+                                        If j = dtRoom.Rows.Count OrElse dtRoom.Rows(j).Item("sche_time_slot") <> " " Then
                                             intEndRow = intEndRow + 1
                                             Exit For
                                         End If
                                     Next
                                     'Generate appropriate row in dtRoom to be later use to insert registration record
 
-                                    dtRoom.Rows.Add(intEndRow, 1)
-                                    ' The blank slot keeps the appended row out of later time
+                                    dtRoom.Rows.InsertAt(dtRoom.NewRow(), intEndRow)
+                                    ' The blank slot keeps the inserted row out of later time
                                     ' matching.
                                     dtRoom.Rows(intEndRow).Item("sche_time_slot") = " "
                                 End If

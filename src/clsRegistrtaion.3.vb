@@ -53,7 +53,7 @@ Partial Public Class clsRegistrtaion
                 End If
 
                 ' Find the row where the booking starts. This is either the slot equal to the
-                ' start time or the row just before the first later slot. Rows whose
+                ' start time or the slot just before the first later slot. Rows whose
                 ' sche_time_slot is " " are overflow rows and are never parsed. For example, with
                 ' slots 09:00 and 09:30, a 09:15 start lands on the 09:00 row.
                 For i = 0 To dtRoom_CMP.Rows.Count - 1
@@ -64,7 +64,11 @@ Partial Public Class clsRegistrtaion
                             jIndex = i
                             Exit For
                         ElseIf CDate(Now.Date & " " & dtRoom_CMP.Rows(i).Item("sche_time_slot")).TimeOfDay > CDate(.Item("reg_start_time")).TimeOfDay Then
+                            ' The slot before, above the overflow rows under it.
                             jIndex = i - 1
+                            Do While jIndex > 0 AndAlso dtRoom_CMP.Rows(jIndex).Item("sche_time_slot") = " "
+                                jIndex -= 1
+                            Loop
                             Exit For
                         End If
                     End If
@@ -179,7 +183,11 @@ Partial Public Class clsRegistrtaion
                             jIndex = i
                             Exit For
                         ElseIf CDate(Now.Date & " " & dtSche.Rows(i).Item("sche_time_slot")).TimeOfDay > CDate(.Item("reg_start_time")).TimeOfDay Then
+                            ' The slot before, above the overflow rows under it.
                             jIndex = i - 1
+                            Do While jIndex > 0 AndAlso dtSche.Rows(jIndex).Item("sche_time_slot") = " "
+                                jIndex -= 1
+                            Loop
                             Exit For
                         End If
                     End If

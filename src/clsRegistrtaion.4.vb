@@ -371,16 +371,15 @@ Partial Public Class clsRegistrtaion
             For i = 0 To dtSche.Rows.Count - 2
                 pcmbFrom.Items.Add(dtSche.Rows(i)("sche_time_slot"))
             Next
-            ' With a single slot the From list stays empty, so selecting index 0 throws into the
-            ' Catch and the To list is left untouched.
-            If dtSche.Rows.Count > 0 Then pcmbFrom.SelectedIndex = 0
+            ' With a single slot both lists stay empty and nothing is selected.
+            If dtSche.Rows.Count > 1 Then pcmbFrom.SelectedIndex = 0
 
             'Second ComboBox
             pcmbTo.Items.Clear()
             For i = 1 To dtSche.Rows.Count - 1
                 pcmbTo.Items.Add(dtSche.Rows(i)("sche_time_slot"))
             Next
-            If dtSche.Rows.Count > 0 Then pcmbTo.SelectedIndex = 0
+            If dtSche.Rows.Count > 1 Then pcmbTo.SelectedIndex = 0
         Catch ex As Exception
             EL.errLog(ex, "")
         End Try

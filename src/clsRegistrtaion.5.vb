@@ -128,10 +128,9 @@ Partial Public Class clsRegistrtaion
                     End If
 
 
-                    ' This runs after the insert has been saved, so if the grid has no current
-                    ' cell, the exception reaches the Catch and the method returns False for a
-                    ' registration that was stored.
-                    grdTimeTable.CurrentCell = grdTimeTable(grdTimeTable.CurrentCell.ColumnIndex, grdTimeTable.CurrentCell.RowIndex)
+                    ' This runs after the insert has been saved; a grid with no current cell is
+                    ' left as it is.
+                    If grdTimeTable.CurrentCell IsNot Nothing Then grdTimeTable.CurrentCell = grdTimeTable(grdTimeTable.CurrentCell.ColumnIndex, grdTimeTable.CurrentCell.RowIndex)
                     grdTimeTable.Focus()
                     Return True
                 Else
@@ -307,6 +306,7 @@ Partial Public Class clsRegistrtaion
             Else
                 If drEditPat.ItemArray.Length > 0 AndAlso drEditPat.Item("reg_id").ToString = psRegID Then
                     sPatID = drEditPat.Item("pat_id").ToString
+                    drReg = New DataRow() {drEditPat}
                 Else
                     Select Case msLang
                         Case "tc"
@@ -384,10 +384,9 @@ Partial Public Class clsRegistrtaion
             Else
                 'Already check in => change to no show (do not delete)
                 If psRegStatus = 10 Then
-                    ' drReg(0) exists only when the registration was found in dtReg. One found
-                    ' only through drEditPat raises here, and the Catch returns False. The status
-                    ' strings are compared as numbers, so a new status of 10 with a stored status
-                    ' of 3 or less sets psStatus to 0.
+                    ' drReg(0) is the registration from dtReg or drEditPat. The status strings
+                    ' are compared as numbers, so a new status of 10 with a stored status of 3 or
+                    ' less sets psStatus to 0.
                     If drReg(0).Item("regStatus_id").ToString <= 3 Then
                         psStatus = 0
                     End If
@@ -440,9 +439,8 @@ Partial Public Class clsRegistrtaion
                 refreshRoomTable()
             End If
 
-            ' As after an insert, an exception here comes after the update was saved, yet the
-            ' method still returns False.
-            grdTimeTable.CurrentCell = grdTimeTable(grdTimeTable.CurrentCell.ColumnIndex, grdTimeTable.CurrentCell.RowIndex)
+            ' As after an insert, a grid with no current cell is left as it is.
+            If grdTimeTable.CurrentCell IsNot Nothing Then grdTimeTable.CurrentCell = grdTimeTable(grdTimeTable.CurrentCell.ColumnIndex, grdTimeTable.CurrentCell.RowIndex)
             grdTimeTable.Focus()
             Return True
         Catch ex As Exception

@@ -44,8 +44,8 @@ Partial Public Class clsRegistrtaion
         Try
             Dim dbGS As New clsDB(clsSQL.fetchGeneralSetting())
 
-            ' These six defaults remain whenever the stored practitioner colours are blank, or a
-            ' missing setting row throws before they are replaced.
+            ' These six defaults stand, topped up below, whenever the stored practitioner colours
+            ' are blank, and remain alone when a missing setting row throws before that.
             arrCMPColor.Clear()
             arrCMPColor.Add(Color.LightBlue)
             arrCMPColor.Add(Color.LightCoral)
@@ -75,19 +75,19 @@ Partial Public Class clsRegistrtaion
                         For Each sColor As String In sCMPColor
                             arrCMPColor.Add(ColorTranslator.FromHtml("#" & sColor))
                         Next
-
-                        ' Tops the list up so every practitioner has a colour. For example, two
-                        ' stored colours and five practitioners gives three random ones.
-                        For i As Integer = arrCMPColor.Count To dbCMP.DataView.Count - 1
-                            Dim sTempColor As Color
-                            Randomize()
-
-                            ' Int(254 * Rnd()) gives 0 to 253 for each channel.
-                            sTempColor = Color.FromArgb(Int((253 - 0 + 1) * Rnd() + 0), Int((253 - 0 + 1) * Rnd() + 0), Int((253 - 0 + 1) * Rnd() + 0))
-
-                            arrCMPColor.Add(sTempColor)
-                        Next
                     End If
+
+                    ' Tops the list up so every practitioner has a colour. For example, two
+                    ' stored colours and five practitioners gives three random ones.
+                    For i As Integer = arrCMPColor.Count To dbCMP.DataView.Count - 1
+                        Dim sTempColor As Color
+                        Randomize()
+
+                        ' Int(254 * Rnd()) gives 0 to 253 for each channel.
+                        sTempColor = Color.FromArgb(Int((253 - 0 + 1) * Rnd() + 0), Int((253 - 0 + 1) * Rnd() + 0), Int((253 - 0 + 1) * Rnd() + 0))
+
+                        arrCMPColor.Add(sTempColor)
+                    Next
                 End If
             End With
         Catch ex As Exception
@@ -113,16 +113,17 @@ Partial Public Class clsRegistrtaion
                         ' parses it back to find which arrCMPColor entry to replace.
                         .Name = Round(i)
                         .Text = " "
-                        ' Indexes beyond the list get a random colour, which is appended so
-                        ' bUpdateColor saves it.
+                        ' Indexes beyond the list get a random colour, which is appended at index i
+                        ' (after random ones for the indexes before it) so bUpdateColor saves it.
                         If i < arrCMPColor.Count Then
                             .BackColor = arrCMPColor.Item(Round(i))
                         Else
                             Randomize()
+                            Do
+                                .BackColor = Color.FromArgb(Int((253 - 0 + 1) * Rnd() + 0), Int((253 - 0 + 1) * Rnd() + 0), Int((253 - 0 + 1) * Rnd() + 0))
 
-                            .BackColor = Color.FromArgb(Int((253 - 0 + 1) * Rnd() + 0), Int((253 - 0 + 1) * Rnd() + 0), Int((253 - 0 + 1) * Rnd() + 0))
-
-                            arrCMPColor.Add(.BackColor)
+                                arrCMPColor.Add(.BackColor)
+                            Loop Until i < arrCMPColor.Count
                         End If
 
                         .BorderStyle = BorderStyle.FixedSingle

@@ -272,11 +272,12 @@ Partial Public Class clsRegistrtaion
         Try
             For Each dmyrow As DataRow In dtSche.Rows
                 iCount = iCount + 1
-                If dmyrow.Item("sche_time_slot").value <> " " Then
-                    If iCount + 1 <= (dtSche.Rows.Count - 1) Then
-                        If dtSche.Rows(iCount + 1).Item("sche.time.slot").Value = " " Then
-                            dtSche.Rows(iCount + 1).Item("sche.time.slot").Value = dmyrow.Item("sche_time_slot").Value
-                            grdTimeTable.Rows.RemoveAt(iCount)
+                ' iCount is now the index of the row after dmyrow.
+                If dmyrow.Item("sche_time_slot") <> " " Then
+                    If iCount <= (dtSche.Rows.Count - 1) Then
+                        If dtSche.Rows(iCount).Item("sche_time_slot") = " " Then
+                            dtSche.Rows(iCount).Item("sche_time_slot") = dmyrow.Item("sche_time_slot")
+                            dtSche.Rows.Remove(dmyrow)
                         End If
                     End If
                 End If

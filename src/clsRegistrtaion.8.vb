@@ -31,7 +31,8 @@ Partial Public Class clsRegistrtaion
             dt = dbConn.DataTable
             Return dt
         Catch ex As Exception
-            ' Failure returns Nothing without logging, so callers must check for Nothing.
+            ' The error is logged and Nothing is returned, so callers must check for Nothing.
+            EL.errLog(ex, "")
             Return Nothing
         End Try
     End Function

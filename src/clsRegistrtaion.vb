@@ -241,7 +241,7 @@ Partial Public Class clsRegistrtaion
 
 #Region "Check Data"
     Public Function checkTimeTable() As Boolean
-        Dim dbGeneral As New DLL_Connection.clsDB
+        Dim dbGeneral As DLL_Connection.clsDB = Nothing
         Dim drGeneral() As DataRow = Nothing
 
         Try
@@ -287,6 +287,8 @@ Partial Public Class clsRegistrtaion
 
             EL.errLog(ex, "")
             checkTimeTable = False
+        Finally
+            If dbGeneral IsNot Nothing Then dbGeneral.Dispose()
         End Try
     End Function
 #End Region

@@ -90,8 +90,17 @@ Imports DLL_Registration
     End Sub
 
     <Test> Public Sub J09_refreshRoomTable_paints_in_the_practitioners_colour()
+        ' No stored practitioner colours (the six defaults) and a seventh practitioner, S8, booked in Room 2.
+        exec("UPDATE general_setting SET genSet_val = '' WHERE genSet_name = @p0", "registration_cmp_color")
+        For i As Integer = 5 To 8
+            exec("INSERT INTO staff VALUES (@p0, @p0, @p0, @p0, @p0, @p1)", "S" & i, i)
+            exec("INSERT INTO cmp_schedule (staff_id, cmpSchedule_location_id, cmpSchedule_all) VALUES (@p0, 1, '1')", "S" & i)
+        Next
+        exec("INSERT INTO registration (reg_id, pat_id, staff_id, reg_cmp_code, reg_start_time, reg_end_time, reg_location_id, room_id) VALUES ('REG-S8', 'P3', 'S8', 'S8', @p0, @p1, '1', 'R2')",
+             D.AddHours(11), D.AddHours(11.5))
         load(True)
         reg.refreshRoomTable()
+        Assert.That(slotsOf(grdRoom, "REG-S8"), [Is].EqualTo("11:00"))
         Assert.That(slotsOf(grdRoom, "REG-A"), [Is].EqualTo("09:00,09:30"))
         Assert.That(cell(grdRoom, "R1", "09:00").Value, [Is].EqualTo("Chan Siu Ming"))
         Assert.That(cell(grdRoom, "R1", "09:00").Style.BackColor.ToArgb, [Is].EqualTo(ColorTranslator.FromHtml("#ADD8E6").ToArgb))
@@ -217,6 +226,11 @@ Imports DLL_Registration
     End Sub
 
     <Test> Public Sub J20_print_tables_after_the_screen_is_drawn()
+        ' Two more in Room 2 at 09:30, one starting between slots, and two in Room 1 at the last slot.
+        addRegistration("REG-C", D.AddHours(9.5), D.AddHours(10), "R2")
+        addRegistration("REG-D", D.AddMinutes(580), D.AddMinutes(590), "R2")
+        addRegistration("REG-E", D.AddHours(17), D.AddHours(17.5), "R1")
+        addRegistration("REG-F", D.AddHours(17), D.AddHours(17.5), "R1")
         load(True)
         reg.refreshCMPSchedule(D, "1")
         reg.refreshTimeTable(True)
@@ -227,14 +241,19 @@ Imports DLL_Registration
         reg.refreshPrintTimeTable(True)
         Assert.That(dt.Select("sche_time_slot = '09:30'")(0)("Dr Chan"), [Is].EqualTo("Chan Siu Ming"))
         Assert.That(dt.Select("sche_time_slot = '09:30'")(0)("Dr Lee"), [Is].EqualTo("Lee Siu Wah"))
+        Assert.That(filled(dt, "Dr Chan"), [Is].EqualTo("09:00=Chan Siu Ming,09:30=Chan Siu Ming, =黃大仙, =黃大仙,17:00=黃大仙, =黃大仙"))
 
         dt = reg.generatePrintTimeTable(1, D)
         reg.refreshPrintRoomTable("1")
         Assert.That(dt.Select("sche_time_slot = '09:00'")(0)("Room 1"), [Is].EqualTo("Dr Chan(Chan Siu Ming)"))
+        Assert.That(filled(dt, "Room 1"), [Is].EqualTo("09:00=Dr Chan(Chan Siu Ming),09:30=Dr Chan(Chan Siu Ming),17:00=Dr Chan(黃大仙), =Dr Chan(黃大仙)"))
+        Assert.That(filled(dt, "Room 2"), [Is].EqualTo("09:30=Dr Lee(Lee Siu Wah), =Dr Chan(黃大仙), =Dr Chan(黃大仙)"))
+        Assert.That(dt.Rows.Count, [Is].EqualTo(20))
 
         dt = reg.generatePrintTimeTable(2, D)
         reg.refreshPrintRoom_CMPTable("1")
         Assert.That(dt.Select("sche_time_slot = '09:30'")(0)("Dr Lee"), [Is].EqualTo("Room 2(Lee Siu Wah)"))
+        Assert.That(filled(dt, "Dr Chan"), [Is].EqualTo("09:00=Room 1(Chan Siu Ming),09:30=Room 1(Chan Siu Ming), =Room 2(黃大仙), =Room 2(黃大仙),17:00=Room 1(黃大仙), =Room 1(黃大仙)"))
     End Sub
 
     <Test> Public Sub J21_fetchIncomingReg()

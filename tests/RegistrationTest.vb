@@ -117,11 +117,16 @@ Public MustInherit Class RegistrationTest
         End Using
     End Function
 
-    ''' <summary>A registration of P3 with S1 at location 1, booked outside the class.</summary>
-    Protected Shared Sub addRegistration(ByVal psRegID As String, ByVal pdtStart As Date, ByVal pdtEnd As Date)
-        exec("INSERT INTO registration (reg_id, pat_id, staff_id, reg_start_time, reg_end_time, reg_location_id) VALUES (@p0, @p1, @p2, @p3, @p4, @p5)",
-             psRegID, "P3", "S1", pdtStart, pdtEnd, "1")
+    ''' <summary>A registration of P3 with S1 at location 1 (in room psRoomID), booked outside the class.</summary>
+    Protected Shared Sub addRegistration(ByVal psRegID As String, ByVal pdtStart As Date, ByVal pdtEnd As Date, Optional ByVal psRoomID As String = "")
+        exec("INSERT INTO registration (reg_id, pat_id, staff_id, reg_cmp_name_en, reg_start_time, reg_end_time, reg_location_id, room_id) VALUES (@p0, @p1, @p2, @p3, @p4, @p5, @p6, @p7)",
+             psRegID, "P3", "S1", "Dr Chan", pdtStart, pdtEnd, "1", psRoomID)
     End Sub
+
+    ''' <summary>The rows of a print table that hold a value in psColumn, as "slot=value" joined by ",".</summary>
+    Protected Shared Function filled(ByVal pdt As DataTable, ByVal psColumn As String) As String
+        Return String.Join(",", From r As DataRow In pdt.Rows Where Not IsDBNull(r(psColumn)) Select r("sche_time_slot") & "=" & r(psColumn))
+    End Function
 
     ''' <summary>Stores the patients P1 (pay group 1), P2 and P3, names and HKID encrypted with KEY or, with pbPlain, in plain text.</summary>
     Protected Shared Sub storePatients(ByVal pbPlain As Boolean)

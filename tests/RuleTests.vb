@@ -34,7 +34,8 @@
     <Test> Public Sub bUpdateReg_status_10_keeps_a_no_show_and_refuses_a_status_past_3()
         exec("UPDATE registration SET regStatus_id = 4 WHERE reg_id = @p0", "REG-B")
         load()
-        reg.refreshTimeTable()
+        ' Before the first refresh REG-A is found only through the edit row.
+        reg.setEditPatient("REG-A")
         grdTimeTable.CurrentCell = cell(grdTimeTable, "S1", "09:00")
         Assert.That(reg.bUpdateReg("REG-A", "S1", "陳醫師", "", "", "10", "1", "Clerk", "1"), [Is].True)
         Assert.That(scalar("SELECT CONCAT(regStatus_id, '/', reg_status) FROM registration WHERE reg_id = @p0", "REG-A"), [Is].EqualTo("10/0"))
