@@ -111,16 +111,16 @@ Partial Public Class clsRegistrtaion
                 'Generate Reg ID
                 sRegID = generateRegID()
                 'Get Staff Name
-                Dim sStaffNameTC As String = ""
+                Dim sStaffNameSC As String = ""
                 Dim sStaffNameEN As String = ""
                 Dim drStaff() = dbCMP.DataTable.Select("staff_id = '" & psStaffID & "'")
                 If drStaff.Length > 0 Then
-                    sStaffNameTC = drStaff(0).Item("staff_name_sc").ToString.Trim
+                    sStaffNameSC = drStaff(0).Item("staff_name_sc").ToString.Trim
                     sStaffNameEN = drStaff(0).Item("staff_name_en").ToString.Trim
                 End If
                 ' AndAlso skips the insert when no registration ID was generated, which then shows
                 ' the save failure message.
-                If Not String.IsNullOrEmpty(sRegID) AndAlso db.bExNonQuery(clsSQL.insertReg(sRegID, psPatID, psStaffID, psCMP, sStaffNameTC, sStaffNameEN, sCMPCode, psRegStaff, psRegStaffSc, psRegStaffEn, sStart, sEnd, psLocationID, psRoomID), True, "", "tcma") = True Then
+                If Not String.IsNullOrEmpty(sRegID) AndAlso db.bExNonQuery(clsSQL.insertReg(sRegID, psPatID, psStaffID, psCMP, sStaffNameSC, sStaffNameEN, sCMPCode, psRegStaff, psRegStaffSc, psRegStaffEn, sStart, sEnd, psLocationID, psRoomID), True, "", "tcma") = True Then
                     ' The room table is refreshed only when pbType is True.
                     refreshTimeTable(pbType)
                     If pbType Then
@@ -200,16 +200,16 @@ Partial Public Class clsRegistrtaion
             'Generate Reg ID
             Dim sRegID As String = generateRegID()
             'Get Staff Name
-            Dim sStaffNameTC As String = ""
+            Dim sStaffNameSC As String = ""
             Dim sStaffNameEN As String = ""
             Dim drStaff() = dbCMP.DataTable.Select("staff_id = '" & psStaffID & "'")
             If drStaff.Length > 0 Then
-                sStaffNameTC = drStaff(0).Item("staff_name_sc").ToString.Trim
+                sStaffNameSC = drStaff(0).Item("staff_name_sc").ToString.Trim
                 sStaffNameEN = drStaff(0).Item("staff_name_en").ToString.Trim
             End If
             ' Unlike bInsertReg, the CMP code comes from the caller rather than from dbCMP, and
             ' the timetable is not refreshed after saving.
-            If Not String.IsNullOrEmpty(sRegID) AndAlso db.bExNonQuery(clsSQL.insertNonScheduleReg(sRegID, psPatID, psStaffID, psCMP, sStaffNameTC, sStaffNameEN, psCMPCode, psRegStaff, psRegStaffSc, psRegStaffEn, sStart, ""), True, "", "tcma") = True Then
+            If Not String.IsNullOrEmpty(sRegID) AndAlso db.bExNonQuery(clsSQL.insertNonScheduleReg(sRegID, psPatID, psStaffID, psCMP, sStaffNameSC, sStaffNameEN, psCMPCode, psRegStaff, psRegStaffSc, psRegStaffEn, sStart, ""), True, "", "tcma") = True Then
                 Return True
             Else
                 Select Case msLang
@@ -410,17 +410,17 @@ Partial Public Class clsRegistrtaion
             End If
 
             'Get Staff Name
-            Dim sStaffNameTC As String = ""
+            Dim sStaffNameSC As String = ""
             Dim sStaffNameEN As String = ""
             Dim drStaff() = dbCMP.DataTable.Select("staff_id = '" & psStaffID & "'")
             If drStaff.Length > 0 Then
-                sStaffNameTC = drStaff(0).Item("staff_name_sc").ToString.Trim
+                sStaffNameSC = drStaff(0).Item("staff_name_sc").ToString.Trim
                 sStaffNameEN = drStaff(0).Item("staff_name_en").ToString.Trim
             End If
 
             ' The staff names and CMP code are saved again on every update, so a change of doctor
             ' also changes the stored names.
-            If db.bExNonQuery(clsSQL.updateReg(psRegID, psStaffID, psCMP, sStaffNameTC, sStaffNameEN, sCMPCode, psRegStaff, sStart, sEnd, psRegStatus, psStatus, psLocationID, psRoomID), True, "", "tcma") = False Then
+            If db.bExNonQuery(clsSQL.updateReg(psRegID, psStaffID, psCMP, sStaffNameSC, sStaffNameEN, sCMPCode, psRegStaff, sStart, sEnd, psRegStatus, psStatus, psLocationID, psRoomID), True, "", "tcma") = False Then
                 Select Case msLang
                     Case "tc"
                         MsgBox("儲存失敗", MsgBoxStyle.Critical, "錯誤")

@@ -96,15 +96,15 @@ Partial Public Class clsRegistrtaion
     End Sub
 
     Public Sub setCMPLabel(ByVal piValue As Integer)
-        Dim lblParent, lblName As Label
+        Dim lblColor, lblName As Label
         ' Each page shows six practitioners. For example, piValue 2 covers indexes 12 to 17.
         Dim i As Integer = piValue * 6
         Try
             tlpCMPLabel.Controls.Clear()
             Do While i < dbCMP.DataView.Count And i < piValue * 6 + 6
                 If dbCMP.DataView(i).Item("staff_name_" & msLang).ToString.Trim <> "" Then
-                    lblParent = New Label
-                    With lblParent
+                    lblColor = New Label
+                    With lblColor
                         .Dock = DockStyle.Top
                         .Margin = New System.Windows.Forms.Padding(3, 3, 3, 3)
                         .AutoSize = True
@@ -138,7 +138,7 @@ Partial Public Class clsRegistrtaion
                     End With
 
                     With tlpCMPLabel
-                        .Controls.Add(lblParent)
+                        .Controls.Add(lblColor)
                         .Controls.Add(lblName)
                     End With
                 End If

@@ -12,8 +12,8 @@ Partial Public Class clsRegistrtaion
         Dim dtStart As DateTime
         Dim dtEnd As DateTime
 
-        Dim miPeriod As Integer = 0
-        Dim Row() As String = Nothing
+        Dim iPeriod As Integer = 0
+        Dim sRest() As String = Nothing
 
         Dim d_StartTime As DateTime = Nothing
         Dim d_EndTime As DateTime = Nothing
@@ -22,7 +22,7 @@ Partial Public Class clsRegistrtaion
         Dim b_PMDuty As Boolean = False
         Dim b_NightDuty As Boolean = False
 
-        Dim ldow As Object = ""
+        Dim sDay As String = ""
         ' An omitted DateTime argument is Nothing, which equals DateTime.MinValue, so this falls
         ' back to today.
         If pdt = Nothing Then
@@ -32,19 +32,19 @@ Partial Public Class clsRegistrtaion
             'Getting appropriate start end time as dtstart,dtend, and period for timetable generation
             Select Case pdt.DayOfWeek
                 Case DayOfWeek.Sunday
-                    ldow = "cmpSchedule_sun"
+                    sDay = "cmpSchedule_sun"
                 Case DayOfWeek.Monday
-                    ldow = "cmpSchedule_mon"
+                    sDay = "cmpSchedule_mon"
                 Case DayOfWeek.Tuesday
-                    ldow = "cmpSchedule_tue"
+                    sDay = "cmpSchedule_tue"
                 Case DayOfWeek.Wednesday
-                    ldow = "cmpSchedule_wed"
+                    sDay = "cmpSchedule_wed"
                 Case DayOfWeek.Thursday
-                    ldow = "cmpSchedule_thu"
+                    sDay = "cmpSchedule_thu"
                 Case DayOfWeek.Friday
-                    ldow = "cmpSchedule_fri"
+                    sDay = "cmpSchedule_fri"
                 Case DayOfWeek.Saturday
-                    ldow = "cmpSchedule_sat"
+                    sDay = "cmpSchedule_sat"
             End Select
             If pbType = 0 Then
 
@@ -73,12 +73,12 @@ Partial Public Class clsRegistrtaion
                         ElseIf .Item(0).Item("schedule_am_duty").ToString.Trim = "1" Then
                             dtEnd = .Item(0).Item("schedule_am_end_time")
                         End If
-                        miPeriod = .Item(0).Item("schedule_period")
+                        iPeriod = .Item(0).Item("schedule_period")
                     End With
 
                     ' Slot rows are built before the practitioner check, so dtSche already has its
                     ' time rows even when the method returns early below.
-                    generateSchedule(dtStart, dtEnd, miPeriod)
+                    generateSchedule(dtStart, dtEnd, iPeriod)
                     If dbCMP.DataView.Count = 0 Then
                         Select Case msLang
                             Case "tc" : MsgBox("沒有醫師資料", MsgBoxStyle.Critical, "提示")
@@ -94,14 +94,14 @@ Partial Public Class clsRegistrtaion
                         ' Row i of dbCMPSche is read together with row i of dbCMP. Both views must
                         ' be in the same order, and dbCMPSche needs at least as many rows. The
                         ' value is a ";" list of "start-end" ranges.
-                        Row = Split(dbCMPSche.DataView.Item(i).Item(ldow).ToString.Trim, ";")
+                        sRest = Split(dbCMPSche.DataView.Item(i).Item(sDay).ToString.Trim, ";")
 
-                        Dim LastRange() As String = Split(Row(Row.Length - 1), "-")
+                        Dim LastRange() As String = Split(sRest(sRest.Length - 1), "-")
                         ' A practitioner whose first range starts at the first slot and whose last
                         ' range ends at the last slot gets no column. The test compares text, so
                         ' the formats must match exactly. Example: "09:00-13:00;14:00-18:00" is
                         ' skipped when the slots run from "09:00" to "18:00".
-                        If Split(Row(0), "-")(0) = dtSche.Rows(0).Item(1).ToString And LastRange(LastRange.Length - 1) = dtSche.Rows(dtSche.Rows.Count - 1).Item(1).ToString Then
+                        If Split(sRest(0), "-")(0) = dtSche.Rows(0).Item(1).ToString And LastRange(LastRange.Length - 1) = dtSche.Rows(dtSche.Rows.Count - 1).Item(1).ToString Then
                             Continue For
                         End If
                         ' Name fallback: tc tries sc then en, sc tries tc then en, en tries tc
@@ -152,10 +152,10 @@ Partial Public Class clsRegistrtaion
                     ElseIf .Item(0).Item("schedule_am_duty").ToString.Trim = "1" Then
                         dtEnd = .Item(0).Item("schedule_am_end_time")
                     End If
-                    miPeriod = .Item(0).Item("schedule_period")
+                    iPeriod = .Item(0).Item("schedule_period")
                 End With
 
-                generateRoomSchedule(dtStart, dtEnd, miPeriod)
+                generateRoomSchedule(dtStart, dtEnd, iPeriod)
 
                 ' Room columns follow the order of dbRoom after the two leading columns.
                 ' addToPrintRoomTimeTable maps column n back to view row n - 2.
@@ -187,10 +187,10 @@ Partial Public Class clsRegistrtaion
                         ElseIf .Item(0).Item("schedule_am_duty").ToString.Trim = "1" Then
                             dtEnd = .Item(0).Item("schedule_am_end_time")
                         End If
-                        miPeriod = .Item(0).Item("schedule_period")
+                        iPeriod = .Item(0).Item("schedule_period")
                     End With
 
-                    generateRoom_CMPSchedule(dtStart, dtEnd, miPeriod)
+                    generateRoom_CMPSchedule(dtStart, dtEnd, iPeriod)
 
                     If dbCMP.DataView.Count = 0 Then
                         Select Case msLang
@@ -273,7 +273,7 @@ Partial Public Class clsRegistrtaion
     ''' the last slot before its end time.
     ''' </summary>
     Private Sub addToPrintRoomTimeTable(ByVal pdrReg As DataRow, Optional ByVal psLocationID As String = "")
-        Dim intStartCMPCol As Integer = -1 ' number of columm for Start Time
+        Dim intRoomCol As Integer = -1 ' number of column for the room
         Dim intStartRow As Integer = -1 'number of row for Start Time
         Dim intEndRow As Integer = -1 'Number Of Row For End Time
         Dim intRow As Integer = 0
@@ -295,12 +295,12 @@ Partial Public Class clsRegistrtaion
                     ' strRoomname keeps its value between iterations, so a name set on an earlier
                     ' row is still compared on later columns.
                     If strRoomname = dtRoom.Columns(intCol).ToString.Trim Then
-                        intStartCMPCol = intCol
+                        intRoomCol = intCol
                         Exit For
                     End If
                 Next
                 ' A registration whose room has no column is not placed.
-                If intStartCMPCol = -1 Then
+                If intRoomCol = -1 Then
                     Return
                 End If
                 For intRow = 0 To dtRoom.Rows.Count - 1
@@ -345,15 +345,15 @@ Partial Public Class clsRegistrtaion
                             'checking if existing End Time is already placed on RoomTimeTable
                             'checking if existing End Time and next room column has space for place End Time To RoomTimeTable
 
-                            If Not IsDBNull(dtRoom.Rows(intEndRow).Item(intStartCMPCol)) Then
-                                Dim iNewCol As Integer = intEndRow + 1
+                            If Not IsDBNull(dtRoom.Rows(intEndRow).Item(intRoomCol)) Then
+                                Dim iNextRow As Integer = intEndRow + 1
                                 Dim bNeedAddNewRow As Boolean = False
                                 ' Only a free overflow row under the slot is taken; the last row has none.
-                                If iNewCol < dtRoom.Rows.Count AndAlso dtRoom.Rows(iNewCol).Item("sche_time_slot") = " " AndAlso IsDBNull(dtRoom.Rows(iNewCol).Item(intStartCMPCol)) Then
-                                    intEndRow = iNewCol
+                                If iNextRow < dtRoom.Rows.Count AndAlso dtRoom.Rows(iNextRow).Item("sche_time_slot") = " " AndAlso IsDBNull(dtRoom.Rows(iNextRow).Item(intRoomCol)) Then
+                                    intEndRow = iNextRow
                                     bNeedAddNewRow = True
                                 Else    'checking if next room column has space for place End Time To RoomTimeTable
-                                    iNewCol = iNewCol + 1
+                                    iNextRow = iNextRow + 1
                                 End If
 
                                 'Checking existing RoomTimetable has space for place End Time To RoomTimeTable
@@ -378,9 +378,9 @@ Partial Public Class clsRegistrtaion
                             ' name, en prefers the English name, and any other msLang writes
                             ' nothing.
                             Select Case msLang
-                                Case "tc" : dtRoom.Rows(intEndRow).Item(intStartCMPCol) = .Item("reg_cmp_name_" & msLang).ToString.Trim() & "(" & IIf(.Item("pat_chi_name").ToString.Trim() <> "", .Item("pat_chi_name"), .Item("pat_eng_name")) & ")"
-                                Case "sc" : dtRoom.Rows(intEndRow).Item(intStartCMPCol) = .Item("reg_cmp_name_" & msLang).ToString.Trim() & "(" & IIf(.Item("pat_chi_name").ToString.Trim() <> "", .Item("pat_chi_name"), .Item("pat_eng_name")) & ")"
-                                Case "en" : dtRoom.Rows(intEndRow).Item(intStartCMPCol) = .Item("reg_cmp_name_" & msLang).ToString.Trim() & "(" & IIf(.Item("pat_eng_name").ToString.Trim() <> "", .Item("pat_eng_name"), .Item("pat_chi_name")) & ")"
+                                Case "tc" : dtRoom.Rows(intEndRow).Item(intRoomCol) = .Item("reg_cmp_name_" & msLang).ToString.Trim() & "(" & IIf(.Item("pat_chi_name").ToString.Trim() <> "", .Item("pat_chi_name"), .Item("pat_eng_name")) & ")"
+                                Case "sc" : dtRoom.Rows(intEndRow).Item(intRoomCol) = .Item("reg_cmp_name_" & msLang).ToString.Trim() & "(" & IIf(.Item("pat_chi_name").ToString.Trim() <> "", .Item("pat_chi_name"), .Item("pat_eng_name")) & ")"
+                                Case "en" : dtRoom.Rows(intEndRow).Item(intRoomCol) = .Item("reg_cmp_name_" & msLang).ToString.Trim() & "(" & IIf(.Item("pat_eng_name").ToString.Trim() <> "", .Item("pat_eng_name"), .Item("pat_chi_name")) & ")"
                             End Select
 
                         Else

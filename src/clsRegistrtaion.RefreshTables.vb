@@ -6,7 +6,7 @@ Partial Public Class clsRegistrtaion
 
 #Region "TimeTable"
 
-    Private Sub addToPrintRoom＿CMPTimeTable(ByVal pdrReg As DataRow, Optional ByVal psLocationID As String = "")
+    Private Sub addToPrintRoom_CMPTimeTable(ByVal pdrReg As DataRow, Optional ByVal psLocationID As String = "")
         Dim iIndex As Integer = -1
         Dim jIndex As Integer = -1
         Dim iDefault As Integer = -1
@@ -362,13 +362,13 @@ Partial Public Class clsRegistrtaion
                 For Each drReg As DataRow In dtReg.Rows
                     dr = dbReg.DataTable.Select("reg_id = '" & drReg.Item("reg_id") & "'")
                     If dr.Length = 0 Then
-                        removeAtPrintRoom＿CMPTimeTable(drReg)
+                        removeAtPrintRoom_CMPTimeTable(drReg)
                     End If
                 Next
 
                 For Each drReg As DataRow In dbReg.DataTable.Rows
                     dr = dtReg.Select("reg_id = '" & drReg.Item("reg_id") & "'")
-                    addToPrintRoom＿CMPTimeTable(drReg, psLocationID)
+                    addToPrintRoom_CMPTimeTable(drReg, psLocationID)
                 Next
                 dtReg = dbReg.DataTable.Copy
             End If

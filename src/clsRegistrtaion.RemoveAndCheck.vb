@@ -123,7 +123,7 @@ Partial Public Class clsRegistrtaion
             EL.errLog(ex, "")
         End Try
     End Sub
-    Private Sub removeAtPrintRoom＿CMPTimeTable(ByVal pdrPatReg As DataRow)
+    Private Sub removeAtPrintRoom_CMPTimeTable(ByVal pdrPatReg As DataRow)
         Dim iStartColIndex As Integer = 0
         Dim iStartRowIndex As Integer = 0
         Dim iCount As Integer = 0
@@ -290,15 +290,15 @@ Partial Public Class clsRegistrtaion
     ''' <summary>生成一個新的reg_id</summary>
     Public Function generateRegID() As String
         Dim db As New DLL_Connection.clsDB
-        Dim msRegId As String = ""
+        Dim sNewRegID As String = ""
         Dim index As Integer = 0
         Try
-            msRegId = db.sGetPrimaryKey("reg_id", "")
-            While db.bHasPrimaryKey("registration", "reg_id", msRegId) And index < 50
-                msRegId = db.sGetPrimaryKey("reg_id", "")
+            sNewRegID = db.sGetPrimaryKey("reg_id", "")
+            While db.bHasPrimaryKey("registration", "reg_id", sNewRegID) And index < 50
+                sNewRegID = db.sGetPrimaryKey("reg_id", "")
                 index = index + 1
             End While
-            Return msRegId
+            Return sNewRegID
         Catch ex As Exception
             EL.errLog(ex, "")
             Return ""
@@ -406,17 +406,17 @@ Partial Public Class clsRegistrtaion
     ''' registration being edited from clashing with itself.
     ''' </summary>
     Private Function bPatientReg(ByVal psStart As String, ByVal psEnd As String, ByVal psPatID As String, Optional ByVal psRegID As String = "") As Boolean
-        Dim msW As String = ""
+        Dim sFilter As String = ""
         Try
             '想法是：確定開始時間或在所掛時間內已經已有掛號，如果有，則不能掛號
-            msW = "(('" & psStart & "' >= reg_start_time AND '" & psStart & "' < reg_end_time) "
-            msW = msW & "OR ('" & psEnd & "' > reg_start_time AND '" & psEnd & "' < reg_end_time) "
+            sFilter = "(('" & psStart & "' >= reg_start_time AND '" & psStart & "' < reg_end_time) "
+            sFilter = sFilter & "OR ('" & psEnd & "' > reg_start_time AND '" & psEnd & "' < reg_end_time) "
             ' With an existing booking 10:00 to 10:30: a new 10:15 to 10:45 matches the first
             ' clause, 09:45 to 10:15 the second, and 09:30 to 11:00 the third. A new 09:30 to
             ' 10:00 matches none, because a booking may end exactly when another starts.
-            msW = msW & "OR (reg_start_time >= '" & psStart & "' AND reg_end_time <= '" & psEnd & "')) "
-            msW = msW & "AND pat_id = '" & psPatID & "' AND reg_id <> '" & psRegID & "' AND reg_status = 1 AND regStatus_id <> 10"
-            If dbReg.DataTable.Select(msW).Length > 0 Then
+            sFilter = sFilter & "OR (reg_start_time >= '" & psStart & "' AND reg_end_time <= '" & psEnd & "')) "
+            sFilter = sFilter & "AND pat_id = '" & psPatID & "' AND reg_id <> '" & psRegID & "' AND reg_status = 1 AND regStatus_id <> 10"
+            If dbReg.DataTable.Select(sFilter).Length > 0 Then
 
                 Select Case msLang
                     Case "tc"

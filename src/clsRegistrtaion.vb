@@ -48,14 +48,14 @@ Partial Public Class clsRegistrtaion
     Dim dtAppointment As DataTable          '//Store appointment record
 
     Private msLang As String = "tc"
-    Private miGuard As String = 0
+    Private miGuard As Integer = 0
 
     ''' <summary>
-    ''' msLang selects the message and name language: "tc", "sc" or "en". Any other value shows the
+    ''' psLang selects the message and name language: "tc", "sc" or "en". Any other value shows the
     ''' tc messages.
     ''' </summary>
-    Public Sub New(ByVal msLang As String, ByVal piGuard As Integer)
-        Me.msLang = msLang
+    Public Sub New(ByVal psLang As String, ByVal piGuard As Integer)
+        Me.msLang = psLang
         Me.miGuard = piGuard
     End Sub
 
@@ -364,15 +364,15 @@ Partial Public Class clsRegistrtaion
 
     '//For Registration
     Public Function dvReg(ByVal pdtReg As Date, Optional ByVal psLocationID As String = "", Optional ByVal pbType As Boolean = False) As DataView
-        Dim dtgenSet As DataTable
+        Dim dtQueue As DataTable
         Dim bGetNewReg As Boolean = False
 
         ' bGetNewReg is True only when the registration_queue table exists in the tcma schema and
         ' holds at least one row. This guard lets the query run on databases that lack the table.
-        dtgenSet = (New DLL_Connection.clsDB("SELECT * FROM information_schema.TABLES WHERE TABLE_SCHEMA = 'tcma' AND TABLE_NAME = 'registration_queue'")).DataTable
-        If dtgenSet.Rows.Count > 0 Then
-            dtgenSet = (New DLL_Connection.clsDB("SELECT reg_id FROM registration_queue LIMIT 1")).DataTable
-            If dtgenSet.Rows.Count > 0 Then
+        dtQueue = (New DLL_Connection.clsDB("SELECT * FROM information_schema.TABLES WHERE TABLE_SCHEMA = 'tcma' AND TABLE_NAME = 'registration_queue'")).DataTable
+        If dtQueue.Rows.Count > 0 Then
+            dtQueue = (New DLL_Connection.clsDB("SELECT reg_id FROM registration_queue LIMIT 1")).DataTable
+            If dtQueue.Rows.Count > 0 Then
                 bGetNewReg = True
             End If
         End If
@@ -431,7 +431,7 @@ Partial Public Class clsRegistrtaion
     End Function
 
     Public Function bTimeTableHasChange(Optional ByVal psLocationID As String = "", Optional ByVal pdtReg As Date = Nothing) As Boolean
-        Dim dbCMP1 As New DLL_Connection.clsDB
+        Dim dbFreshCMP As New DLL_Connection.clsDB
         Dim arrCMP As New ArrayList
 
         Try
@@ -440,18 +440,18 @@ Partial Public Class clsRegistrtaion
             ' rebuild.
             If Not dbCMP.DataView Is Nothing AndAlso dbCMP.DataView.Count > 0 Then
 
-                dbCMP1.setClsDB(clsSQL.fetchCMP(True, psLocationID), dbCMP1.Connection, True)
+                dbFreshCMP.setClsDB(clsSQL.fetchCMP(True, psLocationID), dbFreshCMP.Connection, True)
 
                 ' The per-room schedule filter is applied to the fresh list only when a location
                 ' is given. The cached list passed through setCMPSchedule in dvCMPSche, so for a
                 ' fair comparison the caller must pass the same location.
                 If Not psLocationID = "" Then
-                    setCMPSchedule(psLocationID, dbCMP1, pdtReg)
+                    setCMPSchedule(psLocationID, dbFreshCMP, pdtReg)
                 End If
 
                 ' A different number of practitioners is enough to report a change, without
                 ' comparing ids.
-                If Not dbCMP1.DataView.Count = dbCMP.DataView.Count Then
+                If Not dbFreshCMP.DataView.Count = dbCMP.DataView.Count Then
                     bTimeTableHasChange = True
 
                     Exit Function
@@ -464,7 +464,7 @@ Partial Public Class clsRegistrtaion
                 ' A refreshed list counts as changed when it holds any staff_id missing from the
                 ' cached list. For example, cached A,B against fresh A,C has equal counts but C is
                 ' new, so this returns True. The same ids in a different order return False.
-                If dbCMP1.DataTable.Select("staff_id NOT IN ('" & Join(arrCMP.ToArray, "','") & "')").Length > 0 Then
+                If dbFreshCMP.DataTable.Select("staff_id NOT IN ('" & Join(arrCMP.ToArray, "','") & "')").Length > 0 Then
                     bTimeTableHasChange = True
 
                     Exit Function
@@ -476,7 +476,7 @@ Partial Public Class clsRegistrtaion
             EL.errLog(ex, "")
             bTimeTableHasChange = False
         Finally
-            dbCMP1.Dispose()
+            dbFreshCMP.Dispose()
         End Try
     End Function
 #End Region
