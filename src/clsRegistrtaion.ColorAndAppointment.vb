@@ -5,7 +5,6 @@ Imports DLL_Connection
 Imports DLL_Error_Log
 Imports DLL_Others
 Imports DLL_SQL
-Imports System.Math
 Partial Public Class clsRegistrtaion
 #Region "method"
     Public Function hadPrepaid(ByVal psRegID As String) As Boolean
@@ -80,13 +79,10 @@ Partial Public Class clsRegistrtaion
                     ' Tops the list up so every practitioner has a colour. For example, two
                     ' stored colours and five practitioners gives three random ones.
                     For i As Integer = arrCMPColor.Count To dbCMP.DataView.Count - 1
-                        Dim sTempColor As Color
                         Randomize()
 
                         ' Int(254 * Rnd()) gives 0 to 253 for each channel.
-                        sTempColor = Color.FromArgb(Int((253 - 0 + 1) * Rnd() + 0), Int((253 - 0 + 1) * Rnd() + 0), Int((253 - 0 + 1) * Rnd() + 0))
-
-                        arrCMPColor.Add(sTempColor)
+                        arrCMPColor.Add(Color.FromArgb(Int((253 - 0 + 1) * Rnd() + 0), Int((253 - 0 + 1) * Rnd() + 0), Int((253 - 0 + 1) * Rnd() + 0)))
                     Next
                 End If
             End With
@@ -111,12 +107,12 @@ Partial Public Class clsRegistrtaion
                         .Cursor = Cursors.Hand
                         ' The Name holds the practitioner's index in dbCMP.DataView. changeColor
                         ' parses it back to find which arrCMPColor entry to replace.
-                        .Name = Round(i)
+                        .Name = i
                         .Text = " "
                         ' Indexes beyond the list get a random colour, which is appended at index i
                         ' (after random ones for the indexes before it) so bUpdateColor saves it.
                         If i < arrCMPColor.Count Then
-                            .BackColor = arrCMPColor.Item(Round(i))
+                            .BackColor = arrCMPColor.Item(i)
                         Else
                             Randomize()
                             Do
@@ -204,9 +200,9 @@ Partial Public Class clsRegistrtaion
             ' back by position, so the two lists must stay in the same order.
             sStatusColor = Join(arrColorList.ToArray, ";")
             arrColorList.Clear()
-            Dim sColor As Color
-            For Each sColor In arrCMPColor.ToArray
-                arrColorList.Add(Hex(sColor.ToArgb).Substring(2))
+            Dim oColor As Color
+            For Each oColor In arrCMPColor.ToArray
+                arrColorList.Add(Hex(oColor.ToArgb).Substring(2))
             Next
             sCMPColor = Join(arrColorList.ToArray, ";")
 
@@ -313,7 +309,7 @@ Partial Public Class clsRegistrtaion
             ' An empty patient ID is taken from the registration that dtAppointment's first row
             ' refers to, so that row must already exist with a reg_id.
             If psPatID = "" Then
-                Dim drTemp As Object = dtReg.Select("reg_id = '" & dtAppointment.Rows(0).Item("reg_id") & "'")
+                Dim drTemp() As DataRow = dtReg.Select("reg_id = '" & dtAppointment.Rows(0).Item("reg_id") & "'")
 
                 If drTemp.Length > 0 Then
                     psPatID = drTemp(0).Item("pat_id").ToString

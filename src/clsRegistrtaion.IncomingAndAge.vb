@@ -25,11 +25,9 @@ Partial Public Class clsRegistrtaion
     ''' <param name="psLocationId"></param>
     ''' <param name="psDate"></param>
     Public Function fetchSpecificCmpSchedule(ByVal psStaffId As String, ByVal psLocationId As String, ByVal psDate As String) As DataTable
-        Dim dt As DataTable
         Try
             Dim dbConn As New DLL_Connection.clsDB(clsSQL.fetchSpecificCmpSchedule(psStaffId, psLocationId, psDate))
-            dt = dbConn.DataTable
-            Return dt
+            Return dbConn.DataTable
         Catch ex As Exception
             ' The error is logged and Nothing is returned, so callers must check for Nothing.
             EL.errLog(ex, "")
@@ -67,7 +65,6 @@ Partial Public Class clsRegistrtaion
                 iAge(1) = 1
                 Return iAge
             End If
-            iAge(0) = CInt(iAge(0))
             Return iAge
         Catch ex As System.Exception
             ' On any exception the age is 0 and the status is -1.

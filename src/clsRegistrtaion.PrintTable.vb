@@ -15,13 +15,6 @@ Partial Public Class clsRegistrtaion
         Dim iPeriod As Integer = 0
         Dim sRest() As String = Nothing
 
-        Dim d_StartTime As DateTime = Nothing
-        Dim d_EndTime As DateTime = Nothing
-
-        Dim b_AMDuty As Boolean = False
-        Dim b_PMDuty As Boolean = False
-        Dim b_NightDuty As Boolean = False
-
         Dim sDay As String = ""
         ' An omitted DateTime argument is Nothing, which equals DateTime.MinValue, so this falls
         ' back to today.
@@ -278,7 +271,6 @@ Partial Public Class clsRegistrtaion
         Dim intEndRow As Integer = -1 'Number Of Row For End Time
         Dim intRow As Integer = 0
         Dim intCol As Integer = 0
-        Dim dbLoc As clsDB = New clsDB()
         Dim dv As New DataView
         Dim strRoomname As String = ""
         Try

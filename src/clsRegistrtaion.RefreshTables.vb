@@ -9,11 +9,8 @@ Partial Public Class clsRegistrtaion
     Private Sub addToPrintRoom_CMPTimeTable(ByVal pdrReg As DataRow, Optional ByVal psLocationID As String = "")
         Dim iIndex As Integer = -1
         Dim jIndex As Integer = -1
-        Dim iDefault As Integer = -1
-        Dim iCount As Integer = 0
         Dim i As Integer = 0
         Dim j As Integer = 0
-        Dim db As New DLL_Connection.clsDB
         Dim dv As DataView = New DataView
         Dim dvStaff As DataView = New DataView
         Dim strStaff As String = ""
@@ -159,8 +156,6 @@ Partial Public Class clsRegistrtaion
     Private Sub addToPrintTimeTable(ByVal pdrReg As DataRow)
         Dim iIndex As Integer = -1
         Dim jIndex As Integer = -1
-        Dim iDefault As Integer = -1
-        Dim iCount As Integer = 0
         Dim i As Integer = 0
         Try
             With pdrReg
@@ -307,14 +302,6 @@ Partial Public Class clsRegistrtaion
     End Sub
 
     Public Function refreshPrintRoomTable(Optional ByVal psLocationID As String = "")
-        Dim strName As String = ""
-        Dim strID As String = ""
-        Dim iIndex As Integer = -1
-        Dim jIndex As Integer = -1
-        Dim iDefault As Integer = -1
-        Dim iCount As Integer = 0
-
-        Dim i As Integer = 0
         Dim dr() As DataRow = Nothing
 
         Try
@@ -346,14 +333,6 @@ Partial Public Class clsRegistrtaion
     End Function
 
     Public Function refreshPrintRoom_CMPTable(Optional ByVal psLocationID As String = "")
-        Dim strName As String = ""
-        Dim strID As String = ""
-        Dim iIndex As Integer = -1
-        Dim jIndex As Integer = -1
-        Dim iDefault As Integer = -1
-        Dim iCount As Integer = 0
-
-        Dim i As Integer = 0
         Dim dr() As DataRow = Nothing
 
         Try

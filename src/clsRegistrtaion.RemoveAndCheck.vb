@@ -13,17 +13,14 @@ Partial Public Class clsRegistrtaion
     ''' </summary>
     Private Sub removeAtPrintRoomTimeTable(ByVal pdrPatReg As DataRow)
         Dim iStartColIndex As Integer = 0
-        Dim iStartRowIndex As Integer = 0
         Dim iCount As Integer = 0
         Dim bDelete As Boolean = True
         Dim lstRowIndex As New ArrayList
-        Dim drPatReg As DataRow
         Try
             With Me
-                drPatReg = pdrPatReg
                 '查找開始時間行index
                 For iCount = 0 To dtRoom.Columns.Count - 1
-                    If drPatReg.Item("room_id") = dtRoom.Columns(iCount).ToString.Trim Then
+                    If pdrPatReg.Item("room_id") = dtRoom.Columns(iCount).ToString.Trim Then
                         iStartColIndex = iCount
                         Exit For
                     End If
@@ -32,8 +29,7 @@ Partial Public Class clsRegistrtaion
                 ' removals further down then never shift a row that is still waiting to be
                 ' checked.
                 For iCount = dtRoom.Rows.Count - 1 To 0 Step -1
-                    If dtRoom.Rows(iCount).Item(iStartColIndex).ErrorText = drPatReg.Item("reg_id") Then
-                        iStartRowIndex = iCount
+                    If dtRoom.Rows(iCount).Item(iStartColIndex).ErrorText = pdrPatReg.Item("reg_id") Then
                         lstRowIndex.Add(iCount)
                     End If
                 Next
@@ -60,7 +56,6 @@ Partial Public Class clsRegistrtaion
                     ' Reset so each listed row is judged on its own cells.
                     bDelete = True
                 Next
-                drPatReg = Nothing
                 '重新安排row，如果同一時段的row出現＊＊時段，將數值刪走
                 rebuildPrintTimeTable()
             End With
@@ -70,20 +65,17 @@ Partial Public Class clsRegistrtaion
     End Sub
     Private Sub removeAtPrintTimeTable(ByVal pdrPatReg As DataRow)
         Dim iStartColIndex As Integer = 0
-        Dim iStartRowIndex As Integer = 0
         Dim iCount As Integer = 0
         Dim bDelete As Boolean = True
         Dim lstRowIndex As New ArrayList
-        Dim drPatReg As DataRow
         Try
             With Me
-                drPatReg = pdrPatReg
                 '查找開始時間行index
                 For iCount = 0 To dtSche.Columns.Count - 1
                     ' The column is found by the name in the current language, e.g.
                     ' "reg_cmp_name_en" when msLang is "en", so the dtSche column names must be in
                     ' that same language.
-                    If drPatReg.Item("reg_cmp_name_" & msLang) = dtSche.Columns(iCount).ToString.Trim Then
+                    If pdrPatReg.Item("reg_cmp_name_" & msLang) = dtSche.Columns(iCount).ToString.Trim Then
                         iStartColIndex = iCount
                         Exit For
                     End If
@@ -91,8 +83,7 @@ Partial Public Class clsRegistrtaion
                 ' Scans from the bottom so lstRowIndex holds row indexes in descending order;
                 ' later RemoveAt calls then leave the remaining indexes valid.
                 For iCount = dtSche.Rows.Count - 1 To 0 Step -1
-                    If dtSche.Rows(iCount).Item(iStartColIndex).ErrorText = drPatReg.Item("reg_id") Then
-                        iStartRowIndex = iCount
+                    If dtSche.Rows(iCount).Item(iStartColIndex).ErrorText = pdrPatReg.Item("reg_id") Then
                         lstRowIndex.Add(iCount)
                     End If
                 Next
@@ -115,7 +106,6 @@ Partial Public Class clsRegistrtaion
                     End If
                     bDelete = True
                 Next
-                drPatReg = Nothing
                 '重新安排row，如果同一時段的row出現＊＊時段，將數值刪走
                 rebuildPrintTimeTable()
             End With
@@ -125,24 +115,20 @@ Partial Public Class clsRegistrtaion
     End Sub
     Private Sub removeAtPrintRoom_CMPTimeTable(ByVal pdrPatReg As DataRow)
         Dim iStartColIndex As Integer = 0
-        Dim iStartRowIndex As Integer = 0
         Dim iCount As Integer = 0
         Dim bDelete As Boolean = True
         Dim lstRowIndex As New ArrayList
-        Dim drPatReg As DataRow
         Try
             With Me
-                drPatReg = pdrPatReg
                 '查找開始時間行index
                 For iCount = 0 To dtRoom.Columns.Count - 1
-                    If drPatReg.Item("room_id") = dtRoom.Columns(iCount).ToString.Trim Then
+                    If pdrPatReg.Item("room_id") = dtRoom.Columns(iCount).ToString.Trim Then
                         iStartColIndex = iCount
                         Exit For
                     End If
                 Next
                 For iCount = dtRoom.Rows.Count - 1 To 0 Step -1
-                    If dtRoom.Rows(iCount).Item(iStartColIndex).ErrorText = drPatReg.Item("reg_id") Then
-                        iStartRowIndex = iCount
+                    If dtRoom.Rows(iCount).Item(iStartColIndex).ErrorText = pdrPatReg.Item("reg_id") Then
                         lstRowIndex.Add(iCount)
                     End If
                 Next
@@ -165,7 +151,6 @@ Partial Public Class clsRegistrtaion
                     End If
                     bDelete = True
                 Next
-                drPatReg = Nothing
                 '重新安排row，如果同一時段的row出現＊＊時段，將數值刪走
                 rebuildPrintTimeTable()
             End With
@@ -179,17 +164,14 @@ Partial Public Class clsRegistrtaion
     ''' </summary>
     Private Sub removeAtTimeTable(ByVal pdrPatReg As DataRow)
         Dim iStartColIndex As Integer = 0
-        Dim iStartRowIndex As Integer = 0
         Dim iCount As Integer = 0
         Dim bDelete As Boolean = True
         Dim lstRowIndex As New ArrayList
-        Dim drPatReg As DataRow
         Try
             With grdTimeTable
-                drPatReg = pdrPatReg
                 '查找開始時間行index
                 For iCount = 0 To grdTimeTable.ColumnCount - 1
-                    If drPatReg.Item("staff_id") = grdTimeTable.Columns(iCount).DataPropertyName Then
+                    If pdrPatReg.Item("staff_id") = grdTimeTable.Columns(iCount).DataPropertyName Then
                         iStartColIndex = iCount
                         Exit For
                     End If
@@ -199,8 +181,7 @@ Partial Public Class clsRegistrtaion
                 For iCount = grdTimeTable.RowCount - 1 To 0 Step -1
                     ' A cell's ErrorText holds the reg_id of the booking occupying it, so every
                     ' row spanned by this registration shows up here.
-                    If grdTimeTable.Item(iStartColIndex, iCount).ErrorText = drPatReg.Item("reg_id") Then
-                        iStartRowIndex = iCount
+                    If grdTimeTable.Item(iStartColIndex, iCount).ErrorText = pdrPatReg.Item("reg_id") Then
                         lstRowIndex.Add(iCount)
                     End If
                 Next
@@ -227,7 +208,6 @@ Partial Public Class clsRegistrtaion
                     End If
                     bDelete = True
                 Next
-                drPatReg = Nothing
                 '重新安排row，如果同一時段的row出現＊＊時段，將數值刪走
                 rebuildTimeTable()
             End With
@@ -267,7 +247,6 @@ Partial Public Class clsRegistrtaion
         End Try
     End Sub
     Private Sub rebuildPrintTimeTable()
-        Dim bAllBlank As Boolean = True
         Dim iCount As Integer = 0
         Try
             For Each dmyrow As DataRow In dtSche.Rows

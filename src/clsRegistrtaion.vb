@@ -483,15 +483,8 @@ Partial Public Class clsRegistrtaion
 
 #Region "Generate Timetable"
     Public Function generateTimeTable(Optional ByVal pbType As Boolean = False) As Boolean
-        Dim dtStartTime, dtEndTime, dtDBStartTime, dtDBEndTime As Date
+        Dim dtStartTime, dtEndTime As Date
         Dim iPeriod As Integer = 0
-        Dim dtMin As Date = Nothing
-        Dim dtTemp As Date = Nothing
-        Dim dtOpenTime As Date = Nothing
-        Dim dtCloseTime As Date = Nothing
-        Dim bAMDuty As Boolean = False
-        Dim bPMDuty As Boolean = False
-        Dim bNightDuty As Boolean = False
 
         Try
             grdTimeTable.Rows.Clear()
@@ -565,8 +558,6 @@ Partial Public Class clsRegistrtaion
                             iPeriod = .Item(0).Item("schedule_period")
 
                         End With
-
-                        Dim sStartTime As String
 
                         '//Find min schedule
                         Me.dtMinSche = Today
