@@ -27,7 +27,7 @@ Public Class clsOther
     ''' <summary>
     ''' Adds a text column to pgrd. psName is both the column's Name and its DataPropertyName, the
     ''' id the caller looks the column up by; the other values go to the column property of the
-    ''' same name (piAlignment is a DataGridViewContentAlignment, e.g. 32 = MiddleCenter).
+    ''' same name.
     ''' </summary>
     Public Sub addColumn(ByVal pgrd As DataGridView, ByVal psHeaderText As String, ByVal psName As String, ByVal piWidth As Integer,
                          ByVal piAutoSizeMode As DataGridViewAutoSizeColumnMode, ByVal pbVisible As Boolean, ByVal pbReadOnly As Boolean,

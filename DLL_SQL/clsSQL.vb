@@ -41,8 +41,8 @@ Public Class clsSQL
 
     ''' <summary>
     ''' The day's registrations with the patients' names and HKID still encrypted: the caller
-    ''' decrypts them with psDecryptCode. room_id is column 21. A walk-in with no end time ends at
-    ''' its start. This schema has no registration_queue, so pbGetNewReg changes nothing.
+    ''' decrypts them with psDecryptCode. A walk-in with no end time ends at its start. This schema
+    ''' has no registration_queue, so pbGetNewReg changes nothing.
     ''' </summary>
     Public Function fetchReg(ByVal pdtReg As Date, ByVal psDecryptCode As String, ByVal psLocationID As String, ByVal pbGetNewReg As Boolean) As MySqlCommand
         Return command("SELECT r.reg_id, r.pat_id, r.staff_id, r.reg_cmp_name_tc, r.reg_cmp_name_sc, r.reg_cmp_name_en, r.reg_cmp_code, " &

@@ -94,7 +94,7 @@ Partial Public Class clsRegistrtaion
                         ' range ends at the last slot gets no column. The test compares text, so
                         ' the formats must match exactly. Example: "09:00-13:00;14:00-18:00" is
                         ' skipped when the slots run from "09:00" to "18:00".
-                        If Split(sRest(0), "-")(0) = dtSche.Rows(0).Item(1).ToString And LastRange(LastRange.Length - 1) = dtSche.Rows(dtSche.Rows.Count - 1).Item(1).ToString Then
+                        If Split(sRest(0), "-")(0) = dtSche.Rows(0).Item("sche_time_slot").ToString And LastRange(LastRange.Length - 1) = dtSche.Rows(dtSche.Rows.Count - 1).Item("sche_time_slot").ToString Then
                             Continue For
                         End If
                         ' Name fallback: tc tries sc then en, sc tries tc then en, en tries tc
@@ -278,9 +278,9 @@ Partial Public Class clsRegistrtaion
             With pdrReg
                 For intCol = 2 To dtRoom.Columns.Count - 1
 
-                    ' Column 21 of the registration is matched against room_id. This assumes dv
+                    ' The registration's room_id is matched against the room list. This assumes dv
                     ' lists rooms in the same order as the room columns of dtRoom.
-                    If .Item(21).ToString.Trim() = dv.Item(intCol - 2)("room_id").ToString.Trim() Then
+                    If .Item("room_id").ToString.Trim() = dv.Item(intCol - 2)("room_id").ToString.Trim() Then
                         strRoomname = dv.Item(intCol - 2)("room_name").ToString.Trim()
                     End If
 

@@ -621,14 +621,14 @@ Partial Public Class clsRegistrtaion
                         ' Each practitioner becomes one column, with the display name as header
                         ' and staff_id as column name. This keeps columns keyed by id rather than
                         ' by the shown name.
-                        Call clsOthers.addColumn(grdTimeTable, sCMPName, dbCMP.DataView.Item(iCtr).Item("staff_id").ToString, 150, 0, True, True, 0, Nothing, 32, Nothing)
+                        Call clsOthers.addColumn(grdTimeTable, sCMPName, dbCMP.DataView.Item(iCtr).Item("staff_id").ToString, 150, DataGridViewAutoSizeColumnMode.NotSet, True, True, DataGridViewColumnSortMode.NotSortable, Nothing, DataGridViewContentAlignment.MiddleCenter, Nothing)
                     Next
 
                     '//Generate Room
                     If pbType Then
                         If dbRoom.DataView.Count > 0 Then
                             For iCtr As Integer = 0 To dbRoom.DataView.Count - 1
-                                Call clsOthers.addColumn(grdRoom, dbRoom.DataView.Item(iCtr).Item("room_name").ToString, dbRoom.DataView.Item(iCtr).Item("room_id").ToString, 150, 0, True, True, 0, Nothing, 32, Nothing)
+                                Call clsOthers.addColumn(grdRoom, dbRoom.DataView.Item(iCtr).Item("room_name").ToString, dbRoom.DataView.Item(iCtr).Item("room_id").ToString, 150, DataGridViewAutoSizeColumnMode.NotSet, True, True, DataGridViewColumnSortMode.NotSortable, Nothing, DataGridViewContentAlignment.MiddleCenter, Nothing)
                             Next
                         End If
                     End If
