@@ -19,7 +19,7 @@ Partial Public Class clsRegistrtaion
         End Try
     End Function
     ''' <summary>
-    ''' Gets the Component schedule and variation of that Component according to date
+    ''' Gets the practitioner's schedule rows at the location that cover the date
     ''' </summary>
     ''' <param name="psStaffId"></param>
     ''' <param name="psLocationId"></param>

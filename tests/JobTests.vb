@@ -1,10 +1,10 @@
 Imports DLL_Registration
 
-''' <summary>One test a job of JOBS.md, through clsRegistrtaion as the host form calls it.</summary>
+''' <summary>One test for each job the class offers its host, through clsRegistrtaion as the host form calls it.</summary>
 <TestFixture> Public Class JobTests
     Inherits RegistrationTest
 
-    <Test> Public Sub J01_checkTimeTable_follows_the_setting()
+    <Test> Public Sub checkTimeTable_follows_the_setting()
         Assert.That(reg.checkTimeTable(), [Is].True)
         Assert.That(reg.UseTimeTable, [Is].True)
         exec("UPDATE general_setting SET genSet_val = @p0 WHERE genSet_name = @p1", "0", "sche_use_timetable")
@@ -16,7 +16,7 @@ Imports DLL_Registration
         Assert.That(Shown, Has.Some.Contains("Cannot find schedule setting"))
     End Sub
 
-    <Test> Public Sub J02_fetchData_loads_the_day_with_decrypted_names()
+    <Test> Public Sub fetchData_loads_the_day_with_decrypted_names()
         Dim dv As DataView = reg.dvReg(D, "1")
         Assert.That(dv.Count, [Is].EqualTo(2))
         Assert.That(dv(0)("pat_chi_name"), [Is].EqualTo("陳小明"))
@@ -32,7 +32,7 @@ Imports DLL_Registration
         Assert.That(String.Join(",", grdTimeTable.Columns.Cast(Of DataGridViewColumn).Select(Function(c) c.Name)), [Is].EqualTo("S1,S2,S3"))
     End Sub
 
-    <Test> Public Sub J03_fetchLocation_lists_the_locations()
+    <Test> Public Sub fetchLocation_lists_the_locations()
         Dim cmb As New ComboBox
         frm.Controls.Add(cmb)
         reg.fetchLocation(cmb)
@@ -42,16 +42,16 @@ Imports DLL_Registration
         Assert.That(cmb.SelectedValue, [Is].EqualTo(2))
     End Sub
 
-    <Test> Public Sub J04_fetchVisitedCount()
+    <Test> Public Sub fetchVisitedCount()
         Assert.That(reg.fetchVisitedCount("P1"), [Is].EqualTo("3"))
     End Sub
 
-    <Test> Public Sub J05_fetchPayGrp()
+    <Test> Public Sub fetchPayGrp()
         Assert.That(reg.fetchPayGrp("P1"), [Is].EqualTo("Elderly"))
         Assert.That(reg.fetchPayGrp("P2"), [Is].Empty)
     End Sub
 
-    <Test> Public Sub J06_bTimeTableHasChange_after_a_practitioner_is_added()
+    <Test> Public Sub bTimeTableHasChange_after_a_practitioner_is_added()
         reg.fetchData(D, "1")
         Assert.That(reg.bTimeTableHasChange("1", D), [Is].False)
         exec("INSERT INTO staff VALUES (@p0, @p1, @p1, @p2, @p3, 5)", "S5", "蘇醫師", "Dr So", "C005")
@@ -59,7 +59,7 @@ Imports DLL_Registration
         Assert.That(reg.bTimeTableHasChange("1", D), [Is].True)
     End Sub
 
-    <Test> Public Sub J07_generateTimeTable_builds_columns_slots_rooms_and_rest()
+    <Test> Public Sub generateTimeTable_builds_columns_slots_rooms_and_rest()
         reg.fetchData(D, "1")
         Assert.That(reg.generateTimeTable(False), [Is].True)
         Assert.That(grdTimeTable.Columns.Cast(Of DataGridViewColumn).Select(Function(c) c.Name & "/" & c.DataPropertyName & "/" & c.HeaderText),
@@ -76,7 +76,7 @@ Imports DLL_Registration
                     [Is].EqualTo("12:00,12:30,13:00,13:30,17:00"))
     End Sub
 
-    <Test> Public Sub J08_refreshTimeTable_paints_the_registrations()
+    <Test> Public Sub refreshTimeTable_paints_the_registrations()
         load()
         addRegistration("REG-C", D.AddHours(9), D.AddHours(9.5))
         reg.refreshTimeTable()
@@ -89,7 +89,7 @@ Imports DLL_Registration
         Assert.That(grdTimeTable.Rows(1).Cells("S1").Value, [Is].EqualTo("黃大仙"))
     End Sub
 
-    <Test> Public Sub J09_refreshRoomTable_paints_in_the_practitioners_colour()
+    <Test> Public Sub refreshRoomTable_paints_in_the_practitioners_colour()
         ' No stored practitioner colours (the six defaults) and a seventh practitioner, S8, booked in Room 2.
         exec("UPDATE general_setting SET genSet_val = '' WHERE genSet_name = @p0", "registration_cmp_color")
         For i As Integer = 5 To 8
@@ -108,7 +108,7 @@ Imports DLL_Registration
         Assert.That(cell(grdRoom, "R2", "09:30").Style.BackColor.ToArgb, [Is].EqualTo(ColorTranslator.FromHtml("#F08080").ToArgb))
     End Sub
 
-    <Test> Public Sub J10_refreshCMPSchedule_greys_rest_and_drops_an_all_day_rest()
+    <Test> Public Sub refreshCMPSchedule_greys_rest_and_drops_an_all_day_rest()
         load(True)
         Assert.That(reg.GetTTBMode(), [Is].EqualTo(0))
         reg.refreshCMPSchedule(D, "1")
@@ -118,7 +118,7 @@ Imports DLL_Registration
         Assert.That(grdTimeTable.Columns.Contains("S3"), [Is].False)
     End Sub
 
-    <Test> Public Sub J11_pick_lists()
+    <Test> Public Sub pick_lists()
         load(True)
         Dim cmbCMP As New ComboBox, cmbRoom As New ComboBox, cmbFrom As New ComboBox, cmbTo As New ComboBox
         frm.Controls.AddRange({cmbCMP, cmbRoom, cmbFrom, cmbTo})
@@ -133,7 +133,7 @@ Imports DLL_Registration
                     [Is].EqualTo({"09:00", "16:30", "09:30", "17:00"}))
     End Sub
 
-    <Test> Public Sub J12_look_up_a_registration()
+    <Test> Public Sub look_up_a_registration()
         load()
         reg.refreshTimeTable()
         Assert.That(reg.refreshPatInfo("REG-B")("pat_id"), [Is].EqualTo("P2"))
@@ -148,7 +148,7 @@ Imports DLL_Registration
         Assert.That(reg.bGetRegStatus("REG-Z"), [Is].EqualTo(0))
     End Sub
 
-    <Test> Public Sub J13_bInsertReg_books_and_shows_it()
+    <Test> Public Sub bInsertReg_books_and_shows_it()
         load()
         reg.refreshTimeTable()
         grdTimeTable.CurrentCell = cell(grdTimeTable, "S1", "10:00")
@@ -159,7 +159,7 @@ Imports DLL_Registration
         Assert.That(Shown, [Is].Empty)
     End Sub
 
-    <Test> Public Sub J14_bInsertNonScheduleReg_saves_a_walk_in()
+    <Test> Public Sub bInsertNonScheduleReg_saves_a_walk_in()
         reg.fetchData(D, "")
         reg.refreshLabelColor()
         reg.generateTimeTable(False)
@@ -171,7 +171,7 @@ Imports DLL_Registration
         Assert.That(slotsOf(grdTimeTable, sRegID), [Is].EqualTo("11:00"))
     End Sub
 
-    <Test> Public Sub J15_bUpdateReg_moves_a_registration()
+    <Test> Public Sub bUpdateReg_moves_a_registration()
         load()
         reg.refreshTimeTable()
         grdTimeTable.CurrentCell = cell(grdTimeTable, "S1", "11:00")
@@ -180,7 +180,7 @@ Imports DLL_Registration
         Assert.That(slotsOf(grdTimeTable, "REG-A"), [Is].EqualTo("11:00"))
     End Sub
 
-    <Test> Public Sub J16_bAppointment_fills_the_appointment_row()
+    <Test> Public Sub bAppointment_fills_the_appointment_row()
         load()
         Dim dt As New DataTable
         For Each sColumn As String In {"reg_id", "pat_id", "staff_id", "reg_cmp_name_tc", "reg_cmp_name_sc", "reg_cmp_name_en", "reg_cmp_code",
@@ -193,7 +193,7 @@ Imports DLL_Registration
                     [Is].EqualTo({"P3", "S1", "陳醫師", "陈医师", "Dr Chan", "C001", "2026/01/05 10:00:00", "2026/01/05 10:30:00", "", "1", "1"}))
     End Sub
 
-    <Test> Public Sub J17_colours_load_show_and_save()
+    <Test> Public Sub colours_load_show_and_save()
         load(True)
         Assert.That(lblStatus(0).BackColor.ToArgb, [Is].EqualTo(ColorTranslator.FromHtml("#FFFF80").ToArgb))
         reg.setCMPLabel(0)
@@ -209,7 +209,7 @@ Imports DLL_Registration
         Assert.That({cell(grdTimeTable, "S1", "09:00").Value, cell(grdRoom, "R1", "09:00").Value}, [Is].EqualTo({"Chan Siu Ming", "Chan Siu Ming"}))
     End Sub
 
-    <Test> Public Sub J18_DecryptPatientInfo()
+    <Test> Public Sub DecryptPatientInfo()
         reg.fetchData(D, "1", True)
         reg.PatInfo = reg.refreshPatInfo("REG-A")
         Assert.That(reg.PatInfo("pat_eng_name"), [Is].Not.EqualTo("Chan Siu Ming"))
@@ -217,7 +217,7 @@ Imports DLL_Registration
         Assert.That({reg.PatInfo("pat_chi_name"), reg.PatInfo("pat_eng_name"), reg.PatInfo("pat_hkid")}, [Is].EqualTo({"陳小明", "Chan Siu Ming", "A1234567"}))
     End Sub
 
-    <Test> Public Sub J19_display_settings()
+    <Test> Public Sub display_settings()
         Assert.That(reg.getRmTblDisplaySetting(), [Is].EqualTo(1))
         exec("UPDATE general_setting SET genSet_val = @p0 WHERE genSet_name = @p1", "2", "ttb_mode")
         exec("DELETE FROM general_setting WHERE genSet_name = @p0", "reg_room_table_display")
@@ -225,7 +225,7 @@ Imports DLL_Registration
         Assert.That(reg.getRmTblDisplaySetting(), [Is].EqualTo(0))
     End Sub
 
-    <Test> Public Sub J20_print_tables_after_the_screen_is_drawn()
+    <Test> Public Sub print_tables_after_the_screen_is_drawn()
         ' Two more in Room 2 at 09:30, one starting between slots, and two in Room 1 at the last slot.
         addRegistration("REG-C", D.AddHours(9.5), D.AddHours(10), "R2")
         addRegistration("REG-D", D.AddMinutes(580), D.AddMinutes(590), "R2")
@@ -256,20 +256,20 @@ Imports DLL_Registration
         Assert.That(filled(dt, "Dr Chan"), [Is].EqualTo("09:00=Room 1(Chan Siu Ming),09:30=Room 1(Chan Siu Ming), =Room 2(黃大仙), =Room 2(黃大仙),17:00=Room 1(黃大仙), =Room 1(黃大仙)"))
     End Sub
 
-    <Test> Public Sub J21_fetchIncomingReg()
+    <Test> Public Sub fetchIncomingReg()
         Assert.That(reg.fetchIncomingReg("P1", "2026/01/05").Rows.Cast(Of DataRow).Select(Function(r) r("reg_id")), [Is].EqualTo({"REG-NEXT"}))
     End Sub
 
-    <Test> Public Sub J22_fetchSpecificCmpSchedule()
+    <Test> Public Sub fetchSpecificCmpSchedule()
         Assert.That(reg.fetchSpecificCmpSchedule("S3", "1", "2026/01/05").Rows.Count, [Is].EqualTo(1))
         Assert.That(reg.fetchSpecificCmpSchedule("S3", "1", "2026/03/02").Rows.Count, [Is].EqualTo(0))
     End Sub
 
-    <Test> Public Sub J23_countAge()
+    <Test> Public Sub countAge()
         Assert.That(reg.countAge(Today.AddYears(-30)).Take(2), [Is].EqualTo({30, 0}))
     End Sub
 
-    <Test> Public Sub J24_generateRegID_is_new()
+    <Test> Public Sub generateRegID_is_new()
         Dim sRegID As String = reg.generateRegID()
         Assert.That(sRegID, [Is].Not.Empty)
         Assert.That(scalar("SELECT COUNT(*) FROM registration WHERE reg_id = @p0", sRegID), [Is].EqualTo(0))
